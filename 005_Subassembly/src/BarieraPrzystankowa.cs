@@ -1,0 +1,143 @@
+#pragma warning disable 1591
+
+namespace Subassembly
+{
+    internal class BarieraPrzystankowa
+    {
+        private static object _subassemblyProxy;
+        private static System.Reflection.MethodInfo _DrawMethod;
+        private static System.Reflection.MethodInfo _GetLogicalNamesMethod;
+        private static System.Reflection.MethodInfo _GetInputParametersMethod;
+        private static System.Reflection.MethodInfo _GetOutputParametersMethod;
+
+        static BarieraPrzystankowa()
+        {
+            _subassemblyProxy = null;
+            _DrawMethod = null;
+            _GetLogicalNamesMethod = null;
+            _GetInputParametersMethod = null;
+            _GetOutputParametersMethod = null;
+            string _SubassemblyDataFolderName = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location);
+            string _ProxyDllPath = System.IO.Path.Combine(_SubassemblyDataFolderName, "94741f2ec5034a01ba4a00971e18e058_Proxy.dll");
+            string _TemplateProxyDllPath = System.IO.Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath);
+            _TemplateProxyDllPath = System.IO.Path.Combine(_TemplateProxyDllPath, "ProxyDllTemplate.tpl");
+            bool _ProxyDllNeedReload = false;
+            if ((! System.IO.File.Exists(_ProxyDllPath)))
+            {
+                _ProxyDllNeedReload = true;
+            }
+            else if(System.IO.File.Exists(_TemplateProxyDllPath))
+            {
+                System.DateTime _DllTime = System.IO.File.GetLastWriteTime(_ProxyDllPath);
+                System.DateTime _TemplateTime = System.IO.File.GetLastWriteTime(_TemplateProxyDllPath);
+
+                // Rebuild only when the template is newer than the compiled DLL; equal timestamps
+                // keep the existing DLL.
+                if (_DllTime < _TemplateTime)
+                {
+                    _ProxyDllNeedReload = true;
+                }
+            }
+            else
+            {
+                // With a proxy DLL present but no template beside the executable, nothing is
+                // loaded and all cached members stay null.
+                return;
+            }
+
+            if (_ProxyDllNeedReload)
+            {
+                string _sourcesCodes = System.IO.File.ReadAllText(_TemplateProxyDllPath);
+                // Placeholders in the template must match these tokens exactly; an unmatched token
+                // is left in the source and likely breaks compilation.
+                _sourcesCodes = _sourcesCodes.Replace("%SubassemblyClassName_Proxy%", "BarieraPrzystankowa");
+                _sourcesCodes = _sourcesCodes.Replace("%XamlFileName_Proxy%", "94741f2ec5034a01ba4a00971e18e058");
+                _sourcesCodes = _sourcesCodes.Replace("%Version_Proxy%", "13.5.131.0");
+
+                string _Reference1 = "System.Windows.Forms.dll";
+                string _Reference2 = "Microsoft.CSharp.dll";
+                string _Reference3 = "System.dll";
+                string[] _Assemblies = new string[] {_Reference1, _Reference2, _Reference3};
+                // The old DLL is removed before compiling; if compilation then throws, no proxy
+                // DLL is left and the next type load tries again.
+                if (System.IO.File.Exists(_ProxyDllPath))
+                {
+                    System.IO.File.Delete(_ProxyDllPath);
+                }
+
+                CompileCodes(_sourcesCodes, _Assemblies, _ProxyDllPath);
+            }
+
+            // Runs whether or not a rebuild happened, so an up-to-date proxy DLL is loaded as is
+            // without recompiling.
+            InitializeMethods(_ProxyDllPath);
+        }
+
+        private static void InitializeMethods(string dllFile)
+        {
+            // Any load or lookup failure is swallowed, leaving the fields null; later calls then
+            // fail on a null member instead of here.
+            try
+            {
+                System.Reflection.Assembly dllInstance = System.Reflection.Assembly.LoadFrom(dllFile);
+                // Passing true makes a missing type throw, which the catch turns into a silent
+                // no-load.
+                System.Type t = dllInstance.GetType("Autodesk.SubassemblyComposer.CivilRuntime.BarieraPrzystankowa", true);
+                _DrawMethod = t.GetMethod("Draw");
+                _GetLogicalNamesMethod = t.GetMethod("GetLogicalNames");
+                _GetInputParametersMethod = t.GetMethod("GetInputParameters");
+                _GetOutputParametersMethod = t.GetMethod("GetOutputParameters");
+                _subassemblyProxy = System.Activator.CreateInstance(t);
+            }
+            catch(System.Exception)
+            {
+            }
+        }
+
+        private static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)
+        {
+            // The third argument requests in-memory output as well, but the DLL is still written
+            // to the given path and later loaded from there.
+            System.CodeDom.Compiler.CompilerParameters codeParameter = new System.CodeDom.Compiler.CompilerParameters(assembliesReferenced, outputDLLPath, true);
+            
+			codeParameter.GenerateExecutable = false;
+            
+            using (Microsoft.CSharp.CSharpCodeProvider provider = new Microsoft.CSharp.CSharpCodeProvider())
+            {
+                System.CodeDom.Compiler.CompilerResults results = provider.CompileAssemblyFromSource(codeParameter, sourceCodes);
+                if (results.Errors.HasErrors)
+                {
+                    // Thrown from the static constructor, so callers see a
+                    // TypeInitializationException and the type stays unusable for this process.
+                    throw new System.ApplicationException("Failed to compile assembly from source!" + results.Errors.ToString());
+                }
+            }
+        }
+
+        /// <summary>
+        /// Each forwarder discards the invoked method's return value and passes no arguments.
+        /// </summary>
+        public void Draw()
+        {
+            BarieraPrzystankowa._DrawMethod.Invoke(BarieraPrzystankowa._subassemblyProxy, null);
+        }
+
+        public void GetLogicalNames()
+        {
+            BarieraPrzystankowa._GetLogicalNamesMethod.Invoke(BarieraPrzystankowa._subassemblyProxy, null);
+        }
+
+        public void GetOutputParameters()
+        {
+            BarieraPrzystankowa._GetOutputParametersMethod.Invoke(BarieraPrzystankowa._subassemblyProxy, null);
+        }
+
+        public void GetInputParameters()
+        {
+            BarieraPrzystankowa._GetInputParametersMethod.Invoke(BarieraPrzystankowa._subassemblyProxy, null);
+        }
+
+    }
+}
+
+#pragma warning restore 1591

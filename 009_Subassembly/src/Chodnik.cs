@@ -1,0 +1,148 @@
+using System;
+using System.Windows.Forms;
+using System.Linq;
+using System.IO;
+using System.CodeDom.Compiler;
+using Microsoft.CSharp;
+using System.Reflection;
+
+namespace Subassembly
+{
+    internal class Chodnik
+    {
+        /// <summary>
+        /// Filled once by the static constructor; stays null if the proxy is missing, fails to load
+        /// or the template is absent, so the instance methods below would then throw on Invoke.
+        /// </summary>
+        static object _subassemblyProxy = null;
+        static MethodInfo _DrawMethod = null;
+        static MethodInfo _GetLogicalNamesMethod = null;
+        static MethodInfo _GetInputParametersMethod = null;
+        static MethodInfo _GetOutputParametersMethod = null;
+
+        //We will generate a proxy dll at runtime to ensure the parameters match between the subassembly and the dll!
+        static Chodnik()
+        {
+            string myDir = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
+
+            string outputDLLPath = Path.Combine(myDir, "8d74e38c5962463f8fa2a6b6ab6d328d_Proxy.dll");
+
+            //First, we need to read from the template and generate the dll
+            string installDir = Path.GetDirectoryName(Application.ExecutablePath);
+            string templateFilePath = Path.Combine(installDir, "ProxyDllTemplate.tpl");
+
+            bool generateDLL = false;
+            
+            //a) file doesn't exist
+            if (!File.Exists(outputDLLPath))
+                generateDLL = true;
+            else //exists
+            {
+                if (File.Exists(templateFilePath))
+                {
+                    DateTime writeTimeOutputDLL = File.GetLastWriteTime(outputDLLPath);
+                    DateTime writeTimeTemplate = File.GetLastWriteTime(templateFilePath);
+
+                    // Rebuild only when the template was written after the proxy; equal timestamps
+                    // keep the existing dll.
+                    if (writeTimeOutputDLL < writeTimeTemplate)
+                        generateDLL = true; //b) file is out dated
+                }
+                else //exists, but template is missing. simply return
+                    return;
+            }
+
+            if (generateDLL)
+            {
+                //Read Input data from Template
+                string inputCodes = File.ReadAllText(templateFilePath);
+
+                // These placeholders must match the template text exactly; an unmatched token is
+                // left in the source and usually breaks compilation.
+                inputCodes = inputCodes.Replace("%SubassemblyClassName_Proxy%", "Chodnik");                
+                inputCodes = inputCodes.Replace("%XamlFileName_Proxy%", "8d74e38c5962463f8fa2a6b6ab6d328d");
+                inputCodes = inputCodes.Replace("%Version_Proxy%", "13.2.707.0");
+
+                //Assemblies referenced
+                string assemblyFile_WindowsForms = Path.Combine("System.Windows.Forms.dll");
+                string assemblyFile_Csharp = Path.Combine("Microsoft.CSharp.dll");
+                string assemblyFile_System = Path.Combine("System.dll");
+                string[] assembliesReferenced = new string[] { assemblyFile_WindowsForms, assemblyFile_Csharp, assemblyFile_System };
+
+                // Delete before compiling so a failed build cannot leave the old proxy behind to
+                // be loaded.
+                if (File.Exists(outputDLLPath))
+                    File.Delete(outputDLLPath);
+
+                // A compile error throws out of the static constructor, which makes every later
+                // use of this class fail with TypeInitializationException.
+                CompileCodes(inputCodes, assembliesReferenced, outputDLLPath);
+            }
+
+            //Finally, Load proxy dll
+            InitializeMethods(outputDLLPath);
+        }
+
+        private static void InitializeMethods(string dllFile)
+        {
+            try
+            {
+                Assembly _assembly = Assembly.LoadFrom(dllFile);
+                // The template must produce this exact namespace and class name; throwOnError
+                // makes a mismatch land in the catch below.
+                Type assemblyType = _assembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.Chodnik", true);
+
+                _DrawMethod = assemblyType.GetMethod("Draw");
+                _GetLogicalNamesMethod = assemblyType.GetMethod("GetLogicalNames");
+                _GetInputParametersMethod = assemblyType.GetMethod("GetInputParameters");
+                _GetOutputParametersMethod = assemblyType.GetMethod("GetOutputParameters");
+
+                // Requires a public parameterless constructor in the generated class.
+                _subassemblyProxy = Activator.CreateInstance(assemblyType);
+            }
+            catch (Exception)
+            {
+            }
+        }
+
+        private static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)
+        {
+            // The third argument keeps the compiled assembly on disk at outputDLLPath rather than
+            // only in memory.
+            CompilerParameters parameters = new CompilerParameters(assembliesReferenced, outputDLLPath, true);
+            parameters.GenerateExecutable = false;
+
+            using (CSharpCodeProvider provider = new CSharpCodeProvider())
+            {
+                CompilerResults compilerResult = provider.CompileAssemblyFromSource(parameters, sourceCodes);
+                bool bCompileSuccessful = compilerResult.Errors.HasErrors == false;
+                if (!bCompileSuccessful)
+                {
+                    throw new ApplicationException("Failed to compile assembly from source!" + compilerResult.Errors.ToString());
+                }
+            }
+        }
+
+        #region Method
+        public void Draw()
+        {
+            // Static target shared by all instances; a missing method surfaces here as a
+            // NullReferenceException.
+            _DrawMethod.Invoke(_subassemblyProxy, null);
+        }
+        public void GetLogicalNames()
+        {
+            _GetLogicalNamesMethod.Invoke(_subassemblyProxy, null);
+        }
+        public void GetOutputParameters()
+        {
+            _GetOutputParametersMethod.Invoke(_subassemblyProxy, null);
+        }
+        public void GetInputParameters()
+        {
+            _GetInputParametersMethod.Invoke(_subassemblyProxy, null);
+        }
+
+        #endregion
+    }
+}

@@ -1,0 +1,140 @@
+using System;
+using System.Text;
+using System.Reflection;
+using System.IO;
+using System.Windows.Forms;
+using System.CodeDom.Compiler;
+using Microsoft.CSharp;
+
+namespace Subassembly
+{
+    /// <summary>
+    /// A static constructor compiles the helper library if it is missing or older than the
+    /// template, loads it, and forwards calls to it by reflection.
+    /// </summary>
+    internal class Wykop_Sciany_Oporowe 
+    {
+        private static object _subassemblyProxy;
+        private static MethodInfo _DrawMethod;
+        private static MethodInfo _GetLogicalNamesMethod;
+        private static MethodInfo _GetInputParametersMethod;
+        private static MethodInfo _GetOutputParametersMethod;
+
+        static Wykop_Sciany_Oporowe()
+        {
+            _subassemblyProxy = null;
+            _DrawMethod = null;
+            _GetLogicalNamesMethod = null;
+            _GetInputParametersMethod = null;
+            _GetOutputParametersMethod = null;
+            // Check if the dll is up-to-date
+            string assemblyDir = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
+            string dllPath = Path.Combine(assemblyDir, "b77aa012e9574e9e96e3fcf33bea9fff_Proxy.dll");
+            string sourceTemplatePath = Path.GetDirectoryName(Application.ExecutablePath);
+            string codeTemplatePath = Path.Combine(sourceTemplatePath, "ProxyDllTemplate.tpl");
+            bool bCompile = false;
+
+            if (!File.Exists(dllPath))
+                bCompile = true;
+            else if (File.Exists(codeTemplatePath))
+            {
+                DateTime dllDate = File.GetLastWriteTime(dllPath);
+                DateTime codeTemplateDate = File.GetLastWriteTime(codeTemplatePath);
+                // Rebuild only when the template's last write time is strictly later than the
+                // library's; equal times keep the existing library.
+                if (dllDate < codeTemplateDate)
+                    bCompile = true;
+            }
+            else
+            {
+                // A library with no template beside the program leaves every method field null, so
+                // Draw and the other forwarders throw on first call.
+                return;
+            }
+
+            if(bCompile)
+            {
+                string sourceCode = File.ReadAllText(codeTemplatePath);
+                // These placeholder strings must match the ones in the template exactly, or they
+                // stay unreplaced.
+                sourceCode = sourceCode.Replace("%SubassemblyClassName_Proxy%", "Wykop_Sciany_Oporowe");
+                sourceCode = sourceCode.Replace("%XamlFileName_Proxy%", "b77aa012e9574e9e96e3fcf33bea9fff");
+                sourceCode = sourceCode.Replace("%Version_Proxy%", "13.4.1385.0");
+                string assembly1 = "System.Windows.Forms.dll";
+                string assembly2 = "Microsoft.CSharp.dll";
+                string assembly3 = "System.dll";
+                string[] assembliesReferenced = { assembly1, assembly2, assembly3 };
+
+                // The old library is deleted before compiling, so a failed compile leaves no
+                // library at all and the next start tries to compile again.
+                if (File.Exists(dllPath))
+                    File.Delete(dllPath);
+                CompileCodes(sourceCode, assembliesReferenced, dllPath);
+            }
+            InitializeMethods(dllPath);
+        }
+        
+        private static void InitializeMethods(string dllFile)
+        {
+            // Any load or lookup failure is swallowed, so the fields stay null and the failure
+            // shows up later in the forwarders.
+            try
+            {
+                Assembly tempAssembly = Assembly.LoadFrom(dllFile);
+                // Passing true makes GetType throw when the type is missing, instead of returning
+                // null and failing on GetMethod.
+                Type delegateType = tempAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.Wykop_Sciany_Oporowe", true);
+                _DrawMethod = delegateType.GetMethod("Draw");
+                _GetLogicalNamesMethod = delegateType.GetMethod("GetLogicalNames");
+                _GetInputParametersMethod = delegateType.GetMethod("GetInputParameters");
+                _GetOutputParametersMethod = delegateType.GetMethod("GetOutputParameters");
+                // One instance is shared by every wrapper object, because the fields are static.
+                _subassemblyProxy = Activator.CreateInstance(delegateType);
+            }
+            catch (Exception)
+            {
+            }
+        }
+
+        private static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)
+        {
+            // The true argument asks for debug information alongside the library.
+            CompilerParameters compileParams = new CompilerParameters(assembliesReferenced, outputDLLPath, true);
+            compileParams.GenerateExecutable = false;
+            using (CSharpCodeProvider compiler = new CSharpCodeProvider())
+            {
+                // Compile errors surface as an ApplicationException from the static constructor,
+                // which the runtime wraps in a TypeInitializationException.
+                CompilerResults compileResult = compiler.CompileAssemblyFromSource(compileParams, sourceCodes);
+                if (compileResult.Errors.HasErrors)
+                {
+                    StringBuilder errors = new StringBuilder();
+                    foreach (CompilerError error in compileResult.Errors)
+                        errors.AppendLine(error.ToString());
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors.ToString());
+                }
+            }
+        }
+
+        public void Draw()
+        {
+            _DrawMethod.Invoke(_subassemblyProxy, null);
+        }
+
+        public void GetLogicalNames()
+        {
+            _GetLogicalNamesMethod.Invoke(_subassemblyProxy, null);
+        }
+
+        public void GetOutputParameters()
+        {
+            _GetOutputParametersMethod.Invoke(_subassemblyProxy, null);
+        }
+
+        public void GetInputParameters()
+        {
+            _GetInputParametersMethod.Invoke(_subassemblyProxy, null);
+        }
+
+    }
+}
