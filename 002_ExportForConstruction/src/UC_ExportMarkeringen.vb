@@ -4,7 +4,6 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core
 Imports Autodesk.Civil.DatabaseServices
 Imports Autodesk.Civil.DatabaseServices.Styles
 Imports Autodesk.Civil.ApplicationServices
-Imports Microsoft.VisualBasic
 Imports System
 ''' <summary>
 ''' Panel that lists corridors and their feature line codes and exports the checked codes as 3D
@@ -319,6 +318,18 @@ Public Class UC_ExportMarkeringen
         Else
             LBL_Exporting.Visible = False
         End If
+
+        ' With "Save in a New Drawing" checked, the collected polylines are also written into a new
+        ' drawing at the path in TXT_NewDWG.
+        If CHK_NewDrawing.Checked = True Then
+            Try
+                Using NewDb As Database = C3DFunctions.AcadDoc.Database.Wblock(AllPolName, Autodesk.AutoCAD.Geometry.Point3d.Origin)
+                    NewDb.SaveAs(TXT_NewDWG.Text, DwgVersion.Current)
+                End Using
+            Catch ex As Exception
+                MsgBox(ex.Message)
+            End Try
+        End If
     End Sub
 
     ''' <summary>
@@ -338,6 +349,8 @@ Public Class UC_ExportMarkeringen
     End Sub
 
     Private Sub BTN_CreateDWG_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BTN_CreateDWG.Click
-        SaveFileDialog2.ShowDialog()
+        If SaveFileDialog2.ShowDialog() = DialogResult.OK Then
+            TXT_NewDWG.Text = SaveFileDialog2.FileName
+        End If
     End Sub
 End Class
