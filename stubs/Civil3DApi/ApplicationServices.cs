@@ -96,15 +96,15 @@ namespace Autodesk.AutoCAD.Geometry
     {
         public static readonly Point3d Origin = new Point3d(0, 0, 0);
 
-        public Point3d(double x, double y, double z)
+        internal Point3d(double x, double y, double z)
         {
             X = x;
             Y = y;
             Z = z;
         }
 
-        public double X { get; }
-        public double Y { get; }
-        public double Z { get; }
+        internal double X { get; }
+        internal double Y { get; }
+        internal double Z { get; }
     }
 }

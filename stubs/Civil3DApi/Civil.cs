@@ -33,7 +33,7 @@ namespace Autodesk.Civil.DatabaseServices
 
     public class Corridor : DBObject
     {
-        public string Name { get; set; }
+        public string Name { get; internal set; }
         public BaselineCollection Baselines { get; } = new BaselineCollection();
 
         /// <summary>The distinct codes of the corridor's feature lines, in first-seen order.</summary>

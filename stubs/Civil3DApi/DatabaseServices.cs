@@ -236,7 +236,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public abstract class DBObject
     {
-        public ObjectId ObjectId { get; internal set; }
+        internal ObjectId ObjectId { get; set; }
         internal bool IsErased { get; private set; }
 
         public void UpgradeOpen()
@@ -300,7 +300,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public class LayerTableRecord : DBObject
     {
-        public string Name { get; set; }
+        public string Name { get; internal set; }
     }
 
     public class BlockTable : DBObject

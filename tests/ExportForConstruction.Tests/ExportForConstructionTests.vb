@@ -55,19 +55,30 @@ Public Class ExportForConstructionTests
             Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(Line) Line.StartsWith("polyline")).ToArray()
     End Function
 
+    Private Shared Function Field(Owner As Object, Type As Type, Name As String) As Object
+        Return Type.GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Owner)
+    End Function
+
     ''' <summary>
     ''' Clicks a button of the panel; the message boxes that it shows (MsgBox is modal) are closed
-    ''' by a timer, and their texts returned.
+    ''' by a timer, and their texts returned. A save dialog that it opens is given FileName and
+    ''' confirmed.
     ''' </summary>
-    Private Function Click(Name As String) As List(Of String)
+    Private Function Click(Name As String, Optional FileName As String = Nothing) As List(Of String)
         Dim Messages As New List(Of String)
+        Dim Dialog As Object = Panel.GetType().GetProperty("SaveFileDialog2", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Panel)
+        Dim NameBox As ComboBox = Field(Dialog, GetType(FileDialog), "fileNameComboBox")
         Using Closer As New Timer With {.Interval = 50}
             AddHandler Closer.Tick,
                 Sub()
                     For Each Box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(Open) Open.GetType().Name = "MessageBoxForm").ToList()
-                        Messages.Add(CStr(Box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Box)))
+                        Messages.Add(Field(Box, Box.GetType(), "msgbox_text"))
                         Box.Close()
                     Next
+                    If NameBox.Visible Then
+                        NameBox.Text = FileName
+                        CType(Field(Dialog, GetType(FileDialog), "openSaveButton"), Button).PerformClick()
+                    End If
                 End Sub
             Closer.Start()
             Find(Of Button)(Name).PerformClick()
@@ -156,5 +167,30 @@ Public Class ExportForConstructionTests
 
         Assert.Equal({"Export For Construction completed succesfully!"}, Click("Button1"))
         Assert.Equal({"polyline 0 10,5,0 20,5,1", "polyline 0 0,-5,0 20,-5,0"}, Polylines())
+    End Sub
+
+    <Fact>
+    Public Sub SaveInANewDrawingWritesTheExportedPolylinesThere()
+        Dim NewDrawing As String = Path.Combine(Folder, "new.txt")
+        Find(Of CheckBox)("CHK_NewDrawing").Checked = True
+        Click("BTN_CreateDWG", NewDrawing)
+        Assert.Equal(NewDrawing, Find(Of TextBox)("TXT_NewDWG").Text)
+        Find(Of ComboBox)("CBO_Corridors").SelectedItem = "Road_A"
+        Check("ETW", "Crown")
+        Find(Of CheckBox)("CHK_Join").Checked = True
+
+        Assert.Equal({"Export For Construction completed succesfully!"}, Click("Button1"))
+        Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.Open(NewDrawing)
+        Assert.Equal({"polyline 0 0,0,0 10,0,0 20,0,1", "polyline 0 0,5,0 10,5,0"}, Polylines())
+    End Sub
+
+    <Fact>
+    Public Sub SaveInANewDrawingWithNoPathShowsTheErrorAndWritesNothing()
+        Find(Of CheckBox)("CHK_NewDrawing").Checked = True
+        Find(Of ComboBox)("CBO_Corridors").SelectedItem = "Road_A"
+        Check("ETW")
+
+        Assert.Single(Click("Button1"))
+        Assert.Equal({Path.Combine(Folder, "drawing.txt")}, Directory.GetFiles(Folder))
     End Sub
 End Class
