@@ -150,23 +150,13 @@ Public Class ExportForConstructionTests
     End Sub
 
     <Fact>
-    Public Sub JoinJoinsPolylinesWhoseEndsMeet()
+    Public Sub JoinJoinsOnlyPolylinesWhoseEndsMeet()
         Find(Of ComboBox)("CBO_Corridors").SelectedItem = "All Corridors"
-        Check("ETW", "Crown")
+        Check("ETW", "Crown", "Ditch")
         Find(Of CheckBox)("CHK_Join").Checked = True
 
         Assert.Equal({"Export For Construction completed succesfully!"}, Click("Button1"))
-        Assert.Equal({"polyline Edges 0,0,0 10,0,0 20,0,1", "polyline Crowns 0,5,0 10,5,0 20,5,1"}, Polylines())
-    End Sub
-
-    <Fact>
-    Public Sub JoinLeavesPolylinesWhoseEndsDoNotMeetApart()
-        Find(Of ComboBox)("CBO_Corridors").SelectedItem = "Road_B"
-        Check("Crown", "Ditch")
-        Find(Of CheckBox)("CHK_Join").Checked = True
-
-        Assert.Equal({"Export For Construction completed succesfully!"}, Click("Button1"))
-        Assert.Equal({"polyline 0 10,5,0 20,5,1", "polyline 0 0,-5,0 20,-5,0"}, Polylines())
+        Assert.Equal({"polyline Edges 0,0,0 10,0,0 20,0,1", "polyline Crowns 0,5,0 10,5,0 20,5,1", "polyline Edges 0,-5,0 20,-5,0"}, Polylines())
     End Sub
 
     <Fact>
