@@ -30,10 +30,11 @@ namespace Autodesk.AutoCAD.ApplicationServices
         internal Document(Database database)
         {
             Database = database;
+            TransactionManager = new TransactionManager(database);
         }
 
         public Database Database { get; }
-        public TransactionManager TransactionManager { get; } = new TransactionManager();
+        public TransactionManager TransactionManager { get; }
         public Editor Editor { get; } = new Editor();
 
         public DocumentLock LockDocument()

@@ -47,6 +47,15 @@ namespace Autodesk.AutoCAD.DatabaseServices
             return dbObject.ObjectId;
         }
 
+        internal int Count => objects.Count;
+
+        /// <summary>Erases the objects added from the given count on.</summary>
+        internal void EraseFrom(int count)
+        {
+            foreach (DBObject dbObject in objects.Skip(count))
+                dbObject.Erase();
+        }
+
         internal DBObject GetObject(ObjectId id)
         {
             DBObject dbObject = objects[id.Index];
@@ -212,14 +221,32 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public class TransactionManager
     {
+        readonly Database database;
+
+        internal TransactionManager(Database database)
+        {
+            this.database = database;
+        }
+
         public Transaction StartTransaction()
         {
-            return new Transaction();
+            return new Transaction(database);
         }
     }
 
+    /// <summary>Disposed without Commit, erases the objects added to the drawing while it was open.</summary>
     public class Transaction : IDisposable
     {
+        readonly Database database;
+        readonly int firstAdded;
+        bool committed;
+
+        internal Transaction(Database database)
+        {
+            this.database = database;
+            firstAdded = database.Count;
+        }
+
         public DBObject GetObject(ObjectId id, OpenMode mode)
         {
             return id.GetObject(mode);
@@ -227,10 +254,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
         public void Commit()
         {
+            committed = true;
         }
 
         public void Dispose()
         {
+            if (!committed)
+                database.EraseFrom(firstAdded);
         }
     }
 

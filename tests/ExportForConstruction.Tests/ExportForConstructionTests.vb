@@ -144,9 +144,10 @@ Public Class ExportForConstructionTests
         Find(Of ComboBox)("CBO_Corridors").SelectedItem = "All Corridors"
         Check("Crown")
         Find(Of CheckBox)("CHK_ExistingLayer").Checked = True
+        Dim Before As String() = Polylines()
 
         Assert.StartsWith("Object reference not set to an instance of an object", Assert.Single(Click("Button1")))
-        Assert.All(Polylines(), Sub(Line) Assert.StartsWith("polyline 0 ", Line))
+        Assert.Equal(Before, Polylines())
     End Sub
 
     <Fact>
