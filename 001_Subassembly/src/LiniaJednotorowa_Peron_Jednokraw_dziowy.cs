@@ -88,8 +88,7 @@ namespace Subassembly
             try
             {
                 Assembly theAssembly = Assembly.LoadFrom(dllFile);
-                // Passing true makes a missing type throw into the catch below. That leaves the
-                // method fields and the proxy null.
+                // Passing true makes a missing type throw into the catch below.
                 Type theType = theAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime." + "LiniaJednotorowa_Peron_Jednokrawędziowy", true);
                 _DrawMethod = theType.GetMethod("Draw");
                 _GetLogicalNamesMethod = theType.GetMethod("GetLogicalNames");
@@ -99,8 +98,9 @@ namespace Subassembly
                 // this class.
                 _subassemblyProxy = Activator.CreateInstance(theType);
             }
-            catch(Exception)
+            catch(Exception ex)
             {                 
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -117,7 +117,10 @@ namespace Subassembly
                 CompilerResults cr = provider.CompileAssemblyFromSource(cp, sourceCodes);
                 if (cr.Errors.HasErrors)
                 {
-                    throw new System.ApplicationException("Failed to compile assembly from source!" + cr.Errors.ToString());
+                    string errors = string.Empty;
+                    foreach (CompilerError error in cr.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new System.ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
             finally

@@ -48,7 +48,12 @@ namespace Subassembly
                         initFromSourceCodesNeeded = true;
                 }
                 else
+                {
+                    // With no template there is nothing to build from, so the existing library is
+                    // loaded as is.
+                    InitializeMethods(dllFile);
                     return;
+                }
             }
 
             if (initFromSourceCodesNeeded)
@@ -91,8 +96,9 @@ namespace Subassembly
                 // The instance is created last, after all four methods have been looked up.
                 _subassemblyProxy = Activator.CreateInstance(type);
             }
-            catch(Exception)
+            catch(Exception ex)
             {
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
     
@@ -111,7 +117,10 @@ namespace Subassembly
                 {
                     // Compiler errors stop the static constructor, so the class cannot be used in
                     // this process.
-                    throw new ApplicationException("Failed to compile assembly from source!" +  results.Errors.ToString());
+                    string errors = string.Empty;
+                    foreach (CompilerError error in results.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

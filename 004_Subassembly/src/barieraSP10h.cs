@@ -36,8 +36,7 @@ namespace Subassembly
                 compileSourceCodes = true;
             else
             {
-                // With a library present but no template, construction stops here and the method
-                // fields stay null, so every forwarding call below fails.
+                // With a library present but no template, the existing library is loaded as is.
                 if (File.Exists(templateFile))
                 {
                     DateTime dateTimeProxyDllLastModified = File.GetLastWriteTime(dllFile);
@@ -48,7 +47,10 @@ namespace Subassembly
                         compileSourceCodes = true;
                 }
                 else
+                {
+                    InitializeMethods(dllFile);
                     return;      // template file not found!
+                }
             }
 
             if (compileSourceCodes)
@@ -83,8 +85,7 @@ namespace Subassembly
             try
             {
                 Assembly asm = Assembly.LoadFrom(dllFile);
-                // The throwOnError flag makes a missing type throw, but the catch below swallows
-                // it and the fields stay null.
+                // The throwOnError flag makes a missing type throw into the catch below.
                 Type tp = asm.GetType("Autodesk.SubassemblyComposer.CivilRuntime.barieraSP10h", true);
                 _DrawMethod = tp.GetMethod("Draw");
                 _GetLogicalNamesMethod = tp.GetMethod("GetLogicalNames");
@@ -92,8 +93,9 @@ namespace Subassembly
                 _GetOutputParametersMethod = tp.GetMethod("GetOutputParameters");
                 _subassemblyProxy = Activator.CreateInstance(tp);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -109,7 +111,10 @@ namespace Subassembly
                 {
                     // Thrown from the static constructor, this surfaces as a
                     // TypeInitializationException on first use of the class.
-                    throw new ApplicationException("Failed to compile assembly from source!" + results.Errors.ToString());
+                    string errors = string.Empty;
+                    foreach (CompilerError error in results.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

@@ -40,8 +40,9 @@ namespace Subassembly
             }
             else
             {
-                // With a proxy DLL present but no template beside the executable, nothing is
-                // loaded and all cached members stay null.
+                // With a proxy DLL present but no template beside the executable, the existing DLL
+                // is loaded as is.
+                InitializeMethods(_ProxyDllPath);
                 return;
             }
 
@@ -75,13 +76,12 @@ namespace Subassembly
 
         private static void InitializeMethods(string dllFile)
         {
-            // Any load or lookup failure is swallowed, leaving the fields null; later calls then
-            // fail on a null member instead of here.
+            // Any load or lookup failure is thrown on with its cause here, instead of later calls
+            // failing on a null member.
             try
             {
                 System.Reflection.Assembly dllInstance = System.Reflection.Assembly.LoadFrom(dllFile);
-                // Passing true makes a missing type throw, which the catch turns into a silent
-                // no-load.
+                // Passing true makes a missing type throw into the catch below.
                 System.Type t = dllInstance.GetType("Autodesk.SubassemblyComposer.CivilRuntime.BarieraPrzystankowa", true);
                 _DrawMethod = t.GetMethod("Draw");
                 _GetLogicalNamesMethod = t.GetMethod("GetLogicalNames");
@@ -89,8 +89,9 @@ namespace Subassembly
                 _GetOutputParametersMethod = t.GetMethod("GetOutputParameters");
                 _subassemblyProxy = System.Activator.CreateInstance(t);
             }
-            catch(System.Exception)
+            catch(System.Exception ex)
             {
+                throw new System.ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -109,7 +110,10 @@ namespace Subassembly
                 {
                     // Thrown from the static constructor, so callers see a
                     // TypeInitializationException and the type stays unusable for this process.
-                    throw new System.ApplicationException("Failed to compile assembly from source!" + results.Errors.ToString());
+                    string errors = string.Empty;
+                    foreach (System.CodeDom.Compiler.CompilerError error in results.Errors)
+                        errors += System.Environment.NewLine + error.ToString();
+                    throw new System.ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

@@ -96,8 +96,9 @@ namespace Subassembly
 				// static.
 				_subassemblyProxy = System.Activator.CreateInstance(classType);
 			}
-			catch (Exception )
+			catch (Exception ex)
 			{
+				throw new ApplicationException("Failed to load the proxy library!", ex);
 			}
 		}
 
@@ -112,7 +113,12 @@ namespace Subassembly
 			{
 				var compilerResults = codeProvider.CompileAssemblyFromSource(cp, sourceCodes);
 				if (compilerResults.Errors.HasErrors)
-					throw new System.ApplicationException("Failed to compile assembly from source!" + compilerResults.Errors.ToString());
+				{
+					string errors = string.Empty;
+					foreach (System.CodeDom.Compiler.CompilerError error in compilerResults.Errors)
+						errors += Environment.NewLine + error.ToString();
+					throw new System.ApplicationException("Failed to compile assembly from source!" + errors);
+				}
 			}
 		}
 		#endregion

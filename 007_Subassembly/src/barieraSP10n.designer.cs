@@ -33,6 +33,7 @@ namespace Subassembly {
                     }
                 }
                 else {
+                    InitializeMethods(proxyDllPath);
                     return;
                 }
             }
@@ -65,7 +66,8 @@ namespace Subassembly {
                 _GetInputParametersMethod = type.GetMethod("GetInputParameters");
                 _GetOutputParametersMethod = type.GetMethod("GetOutputParameters");
                 _subassemblyProxy = System.Activator.CreateInstance(type);
-            } catch (System.Exception) {
+            } catch (System.Exception ex) {
+                throw new System.ApplicationException("Failed to load the proxy library!", ex);
             }
         }
         private static void CompileCodes(String sourceCodes, String[] assembliesReferenced, String outputDLLPath) {
@@ -74,7 +76,10 @@ namespace Subassembly {
             using (Microsoft.CSharp.CSharpCodeProvider provider = new Microsoft.CSharp.CSharpCodeProvider()) {
                 System.CodeDom.Compiler.CompilerResults cr = provider.CompileAssemblyFromSource(cp, sourceCodes);
                 if (cr.Errors.HasErrors) {
-                    throw new System.ApplicationException("Failed to compile assembly from source!" + cr.Errors.ToString());
+                    string errors = string.Empty;
+                    foreach (CompilerError error in cr.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new System.ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

@@ -36,8 +36,9 @@ namespace Subassembly
             }
             else
             {
-                // Without the template the proxy cannot be rebuilt or loaded, so every method
-                // field stays null and Draw and the other forwarders will throw.
+                // Without the template the proxy cannot be rebuilt, so the existing dll is loaded
+                // as is.
+                InitializeMethods(dllFile);
                 return;
             }
 
@@ -65,8 +66,8 @@ namespace Subassembly
         }
 
         /// <summary>
-        /// Any load or reflection failure is swallowed, so afterwards the fields may be null and
-        /// the forwarders then throw NullReferenceException.
+        /// Any load or reflection failure is thrown on with its cause, rather than leaving the
+        /// fields null for the forwarders to throw NullReferenceException.
         /// </summary>
         private static void InitializeMethods(string dllFile)
         {
@@ -82,8 +83,9 @@ namespace Subassembly
                 _GetOutputParametersMethod = proxyType.GetMethod(@"GetOutputParameters");
                 _subassemblyProxy = Activator.CreateInstance(proxyType);
             }
-            catch (System.Exception)
+            catch (System.Exception ex)
             {
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -101,7 +103,10 @@ namespace Subassembly
                 {
                     // The exception is raised inside the static constructor, so callers see it as
                     // a TypeInitializationException.
-                    throw (new ApplicationException("Failed to compile assembly from source!" + comileResult.Errors.ToString()));
+                    string errors = string.Empty;
+                    foreach (CompilerError error in comileResult.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw (new ApplicationException("Failed to compile assembly from source!" + errors));
                 }
             }
         }

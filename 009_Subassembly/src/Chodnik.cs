@@ -11,8 +11,8 @@ namespace Subassembly
     internal class Chodnik
     {
         /// <summary>
-        /// Filled once by the static constructor; stays null if the proxy is missing, fails to load
-        /// or the template is absent, so the instance methods below would then throw on Invoke.
+        /// Filled once by the static constructor, which throws if the proxy cannot be built or
+        /// loaded.
         /// </summary>
         static object _subassemblyProxy = null;
         static MethodInfo _DrawMethod = null;
@@ -48,8 +48,11 @@ namespace Subassembly
                     if (writeTimeOutputDLL < writeTimeTemplate)
                         generateDLL = true; //b) file is out dated
                 }
-                else //exists, but template is missing. simply return
+                else //exists, but template is missing. simply load it
+                {
+                    InitializeMethods(outputDLLPath);
                     return;
+                }
             }
 
             if (generateDLL)
@@ -100,8 +103,9 @@ namespace Subassembly
                 // Requires a public parameterless constructor in the generated class.
                 _subassemblyProxy = Activator.CreateInstance(assemblyType);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -118,7 +122,10 @@ namespace Subassembly
                 bool bCompileSuccessful = compilerResult.Errors.HasErrors == false;
                 if (!bCompileSuccessful)
                 {
-                    throw new ApplicationException("Failed to compile assembly from source!" + compilerResult.Errors.ToString());
+                    string errors = string.Empty;
+                    foreach (CompilerError error in compilerResult.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

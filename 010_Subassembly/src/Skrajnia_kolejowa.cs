@@ -48,8 +48,8 @@ namespace Subassembly
 			}
 			else
 			{
-				// When the library exists but the template does not, nothing is loaded and every
-				// static field stays null.
+				// When the library exists but the template does not, the library is loaded as is.
+				InitializeMethods(proxyDllPath);
 				return;
 			}
 
@@ -82,8 +82,7 @@ namespace Subassembly
 			try
 			{
 				Assembly proxyAssembly = Assembly.LoadFrom(dllFile);
-				// Passing true makes a missing type throw, so control jumps to the catch and every
-				// method field assigned before the failure keeps its value.
+				// Passing true makes a missing type throw, so control jumps to the catch below.
 				Type proxyType = proxyAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.Skrajnia_kolejowa", true);
 				_DrawMethod = proxyType.GetMethod("Draw");
 				_GetLogicalNamesMethod = proxyType.GetMethod("GetLogicalNames");
@@ -91,8 +90,9 @@ namespace Subassembly
 				_GetOutputParametersMethod = proxyType.GetMethod("GetOutputParameters");
 				_subassemblyProxy = Activator.CreateInstance(proxyType);
 			}
-			catch (Exception)
+			catch (Exception ex)
 			{
+				throw new ApplicationException("Failed to load the proxy library!", ex);
 			}
 		}
 

@@ -38,8 +38,8 @@ namespace Subassembly
                 else
                 {
                     // The library exists but no template is present to rebuild from, so the
-                    // constructor returns before InitializeMethods runs; the MethodInfo fields
-                    // stay null and every public call then throws NullReferenceException.
+                    // library is loaded as is.
+                    InitializeMethods(proxyDllFile);
                     return;
                 }
             }
@@ -71,9 +71,9 @@ namespace Subassembly
         {
             try
             {
-                // Any failure here is swallowed, leaving the fields null, so a broken or wrong
-                // library surfaces later as a NullReferenceException from the public methods
-                // rather than here.
+                // Any failure here is thrown on with its cause, so a broken or wrong library
+                // surfaces here rather than later as a NullReferenceException from the public
+                // methods.
                 Assembly assembly = Assembly.LoadFrom(dllFile);
                 // This full type name must match the namespace and class the template produces
                 // after the placeholder substitution above.
@@ -85,8 +85,9 @@ namespace Subassembly
 
                 _subassemblyProxy = Activator.CreateInstance(type);
             }
-            catch (System.Exception)
+            catch (System.Exception ex)
             {
+                throw new System.ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -103,7 +104,12 @@ namespace Subassembly
                 // Only errors abort; warnings are ignored. The exception escapes the static
                 // constructor, so the type fails with TypeInitializationException from then on.
                 if (compileResults.Errors.HasErrors)
-                    throw new System.ApplicationException("Failed to compile assembly from source!" + compileResults.Errors.ToString());
+                {
+                    string errors = string.Empty;
+                    foreach (CompilerError error in compileResults.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new System.ApplicationException("Failed to compile assembly from source!" + errors);
+                }
             }
         }
 

@@ -47,8 +47,8 @@ namespace Subassembly
             }
             else
             {
-                // A library with no template beside the program leaves every method field null, so
-                // Draw and the other forwarders throw on first call.
+                // A library with no template beside the program is loaded as is.
+                InitializeMethods(dllPath);
                 return;
             }
 
@@ -76,8 +76,8 @@ namespace Subassembly
         
         private static void InitializeMethods(string dllFile)
         {
-            // Any load or lookup failure is swallowed, so the fields stay null and the failure
-            // shows up later in the forwarders.
+            // Any load or lookup failure is thrown on with its cause here, not later in the
+            // forwarders.
             try
             {
                 Assembly tempAssembly = Assembly.LoadFrom(dllFile);
@@ -91,8 +91,9 @@ namespace Subassembly
                 // One instance is shared by every wrapper object, because the fields are static.
                 _subassemblyProxy = Activator.CreateInstance(delegateType);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 

@@ -53,6 +53,7 @@ namespace Subassembly
             else
             {
                 // if this sub is loaded from a bundle
+                InitializeMethods(proxyClassDllPath);
                 return;
             }
             
@@ -80,8 +81,8 @@ namespace Subassembly
         
         private static void InitializeMethods(string dllFile)
         {
-            // Any load, lookup or construction failure is swallowed, leaving the fields null or
-            // partly set; the failure only shows later as a null call in the forwarding methods.
+            // Any load, lookup or construction failure is thrown on with its cause here, not later
+            // as a null call in the forwarding methods.
             try
             {
                 Assembly assembly = Assembly.LoadFrom(dllFile);
@@ -95,8 +96,9 @@ namespace Subassembly
                 
                 _subassemblyProxy = Activator.CreateInstance(type);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                throw new ApplicationException("Failed to load the proxy library!", ex);
         	}
         }
         
@@ -114,7 +116,10 @@ namespace Subassembly
                     // This exception escapes the static constructor, so the type becomes unusable
                     // for the life of the process and every later access throws
                     // TypeInitializationException.
-                    throw new ApplicationException("Failed to compile assembly from source!" + crs.Errors.ToString());
+                    string errors = string.Empty;
+                    foreach (CompilerError error in crs.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

@@ -24,8 +24,7 @@ namespace Subassembly
 
             bool needToCompile = false;
             // Rebuild when the helper library is missing or older than the template; if the
-            // library exists but the template does not, return before loading, leaving every
-            // method field null so the forwarding calls fail.
+            // library exists but the template does not, load it as is and return.
             if (!File.Exists(dllFile))
                 needToCompile = true;
             else if (File.Exists(codeTpl))
@@ -36,7 +35,10 @@ namespace Subassembly
                     needToCompile = true;
             }
             else
+            {
+                InitializeMethods(dllFile);
                 return;
+            }
 
             if (needToCompile)
             {
@@ -66,8 +68,8 @@ namespace Subassembly
 
         private static void InitializeMethods (string dllFile)
         {
-            // Any load, lookup or construction error is swallowed, leaving later fields null; the
-            // forwarding methods then throw on Invoke.
+            // Any load, lookup or construction error is thrown on with its cause here, not later
+            // by the forwarding methods on Invoke.
             try
             {
                 Assembly pdd = System.Reflection.Assembly.LoadFrom(dllFile);
@@ -84,7 +86,7 @@ namespace Subassembly
             }
             catch (Exception ex)
             {
-
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -98,7 +100,10 @@ namespace Subassembly
                 CompilerResults cr = codeProvider.CompileAssemblyFromSource(cps, sourceCodes);
                 if (cr.Errors.HasErrors)
                 {
-                    throw new ApplicationException("Failed to compile assembly from source!" + cr.Errors.ToString());
+                    string errors = string.Empty;
+                    foreach (CompilerError error in cr.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

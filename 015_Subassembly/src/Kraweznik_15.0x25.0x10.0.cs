@@ -28,8 +28,8 @@ namespace Subassembly
         static MethodInfo _GetOutputParametersMethod = null;
 
         /// <summary>
-        /// Runs once per AppDomain. If the dll exists but the template does not, it returns before
-        /// loading anything, so every static field stays null.
+        /// Runs once per AppDomain. If the dll exists but the template does not, the existing dll is
+        /// loaded as is.
         /// </summary>
         static Kraweznik15x25x100()
         {
@@ -66,6 +66,7 @@ namespace Subassembly
             else
             {
                 // No template file found in the folder, but other Subassembly setup files found.
+                InitializeMethods(dllFile);
                 return;
             }
 
@@ -107,8 +108,7 @@ namespace Subassembly
                 // deleted or rebuilt until the host exits.
                 Assembly proxyAssembly = Assembly.LoadFrom(dllFile);
 
-                // Passing true makes a missing type throw into the catch below, leaving the method
-                // fields unset.
+                // Passing true makes a missing type throw into the catch below.
                 Type subType = proxyAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.Kraweznik15x25x100", true);
 
                 _DrawMethod = subType.GetMethod("Draw");
@@ -122,8 +122,9 @@ namespace Subassembly
                 // The instance is created only after all four methods are looked up.
                 _subassemblyProxy = Activator.CreateInstance(subType);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -148,7 +149,10 @@ namespace Subassembly
                     // Thrown from the static constructor, this surfaces as a
                     // TypeInitializationException, and every later use of this class throws the
                     // same.
-                    throw new ApplicationException("Failed to compile assembly from source!" + cr.Errors.ToString());
+                    string errors = string.Empty;
+                    foreach (CompilerError error in cr.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

@@ -46,7 +46,10 @@ namespace Subassembly
                         useTemplate = true;
                 }
                 else
+                {
+                    InitializeMethods(DllPath);
                     return;
+                }
             }
 
             if (useTemplate)
@@ -90,8 +93,9 @@ namespace Subassembly
                 _GetOutputParametersMethod = TClass.GetMethod("GetOutputParameters"); 
                 _subassemblyProxy = Activator.CreateInstance(TClass);
             }
-            catch (Exception) 
+            catch (Exception ex) 
             { 
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -109,7 +113,10 @@ namespace Subassembly
                 { 
                     // Thrown inside the static constructor, this reaches callers as a
                     // TypeInitializationException on first use of the class.
-                    throw new ApplicationException("Failed to compile assembly from source!" + cr.Errors.ToString()); 
+                    string errors = string.Empty;
+                    foreach (CompilerError error in cr.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors); 
                 }
             }
         }

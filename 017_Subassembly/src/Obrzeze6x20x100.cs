@@ -97,8 +97,8 @@ namespace Subassembly
         }
 
         /// <summary>
-        /// Every failure here is swallowed, so the method fields may stay null and the public
-        /// methods then throw NullReferenceException when called.
+        /// Every failure here is thrown on with its cause, rather than leaving the method fields
+        /// null for the public methods to throw NullReferenceException when called.
         /// </summary>
         static void InitializeMethods(string dllFile)
         {
@@ -115,9 +115,9 @@ namespace Subassembly
                 // may still return null for a method the type lacks.
                 _subassemblyProxy = Activator.CreateInstance(t);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-                // do nothing for now.
+                throw new ApplicationException("Failed to load the proxy library!", ex);
             }
         }
 
@@ -133,7 +133,10 @@ namespace Subassembly
 
                 if (compilerResults.Errors.HasErrors == true)
                 {
-                    throw (new ApplicationException("Failed to compile assembly from source!" + compilerResults.Errors.ToString()));
+                    string errors = string.Empty;
+                    foreach (CompilerError error in compilerResults.Errors)
+                        errors += Environment.NewLine + error.ToString();
+                    throw (new ApplicationException("Failed to compile assembly from source!" + errors));
                 }
             }
         }

@@ -26,8 +26,8 @@ namespace Subassembly
 		private static MethodInfo _GetOutputParametersMethod = null;
 
 		/// <summary>
-		/// Runs once per process; if the proxy DLL exists but the template does not, it returns
-		/// early and the method fields stay null.
+		/// Runs once per process; if the proxy DLL exists but the template does not, the existing
+		/// DLL is loaded as is.
 		/// </summary>
 		static Kraweznik12x25x100()
 		{
@@ -57,6 +57,7 @@ namespace Subassembly
 				else
 				{
 					// No source file, so nothing to recompile
+					InitializeMethods(dllFile);
 					return;
 				}
 			}
@@ -94,8 +95,8 @@ namespace Subassembly
 		
 		private static void InitializeMethods(string dllFile)
 		{
-			// Any load or reflection failure is swallowed, leaving the fields null so the
-			// forwarding methods throw on first call instead.
+			// Any load or reflection failure is thrown on with its cause here, rather than by the
+			// forwarding methods on first call.
 			try
 			{
 				Assembly asm = Assembly.LoadFrom(dllFile);
@@ -109,8 +110,9 @@ namespace Subassembly
 				_GetOutputParametersMethod = tp.GetMethod("GetOutputParameters");
 				_subassemblyProxy = Activator.CreateInstance(tp);
 			}
-			catch (Exception)
+			catch (Exception ex)
 			{
+				throw new ApplicationException("Failed to load the proxy library!", ex);
 			}
 		}
 		
@@ -133,7 +135,10 @@ namespace Subassembly
 				CompilerResults cr = codeProvider.CompileAssemblyFromSource(cp, sourceCodes);
 				if (cr.Errors.HasErrors)
 				{
-					throw new ApplicationException("Failed to compile assembly from source!" + cr.Errors.ToString());
+					string errors = string.Empty;
+					foreach (CompilerError error in cr.Errors)
+						errors += Environment.NewLine + error.ToString();
+					throw new ApplicationException("Failed to compile assembly from source!" + errors);
 				}
 				
 			}

@@ -76,6 +76,10 @@ public class SubassemblyTests : IDisposable
             output.Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries));
         Assert.Equal(0, exitCode);
         Assert.True(File.Exists(Proxy(xamlFileName)));
+
+        // Without the template, the cached proxy is used as it is.
+        File.Delete(Template);
+        Assert.Equal((0, output), Insert(className));
     }
 
     [Fact]
