@@ -170,8 +170,8 @@ Public Class UC_ExportMarkeringen
         Try
             Dim FL3Dpline As Polyline3d = Nothing
             Dim FeatureLineCodeName As String = ""
-            Dim oDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = C3DFunctions.AcadDoc.LockDocument()
-            Using tr As Transaction = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.TransactionManager.StartTransaction()
+            Using oDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = C3DFunctions.AcadDoc.LockDocument(),
+                  tr As Transaction = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.TransactionManager.StartTransaction()
                 Dim Acaddb As Database = C3DFunctions.AcadDoc.Database
                 Dim lyrTbl As BlockTable
                 lyrTbl = tr.GetObject(Acaddb.BlockTableId, OpenMode.ForRead)
@@ -182,8 +182,8 @@ Public Class UC_ExportMarkeringen
                     Dim PolyName As ObjectId
                     Dim k As Integer = 0
                     Corridor = tr.GetObject(corrId, OpenMode.ForRead)
-                    ' In the single-corridor branch the polylines are only opened for read and
-                    ' collected. The layer choice is applied in the All Corridors branch below.
+                    ' In the single-corridor branch a chosen existing layer is applied; otherwise the
+                    ' polylines keep the layer they were exported on.
                     If CBO_Corridors.SelectedItem <> "All Corridors" Then
                         If Corridor.Name = CBO_Corridors.SelectedItem.ToString Then
                             For m As Integer = 0 To LST_Codes.Items.Count - 1
@@ -199,7 +199,11 @@ Public Class UC_ExportMarkeringen
                                                     For Each PolyName In fLine.ExportAsPolyline3dCollection
                                                         FL3Dpline = New Polyline3d
                                                         FL3Dpline.SetDatabaseDefaults()
-                                                        FL3Dpline = PolyName.GetObject(OpenMode.ForRead)
+                                                        FL3Dpline.Dispose()
+                                                        FL3Dpline = PolyName.GetObject(OpenMode.ForWrite)
+                                                        If CHK_ExistingLayer.Checked = True AndAlso CStr(CBO_ACADLayer.SelectedItem) <> "" Then
+                                                            FL3Dpline.Layer = CBO_ACADLayer.SelectedItem.ToString
+                                                        End If
                                                         AllPolName.Add(PolyName)
                                                     Next
                                                 Next
@@ -223,13 +227,13 @@ Public Class UC_ExportMarkeringen
                                                     AllPolName.Add(PolyName)
                                                     FL3Dpline = New Polyline3d
                                                     FL3Dpline.SetDatabaseDefaults()
-
+                                                    FL3Dpline.Dispose()
                                                     FL3Dpline = PolyName.GetObject(OpenMode.ForWrite)
                                                     ' An empty layer name falls back to the plan display
                                                     ' layer of the feature line's style. Listed names
                                                     ' come from the drawing's own LayerTable.
                                                     If CHK_ExistingLayer.Checked = True Then
-                                                        If CBO_ACADLayer.SelectedItem.ToString <> "" Then
+                                                        If CStr(CBO_ACADLayer.SelectedItem) <> "" Then
                                                             FL3Dpline.Layer = CBO_ACADLayer.SelectedItem.ToString
                                                         Else
                                                             Dim fStyle As FeatureLineStyle
@@ -255,17 +259,20 @@ Public Class UC_ExportMarkeringen
                 ' point skips it, and the message is shown by the Catch below.
                 tr.Commit()
             End Using
-            oDocLock.Dispose()
         Catch ex As Exception
             MsgBox(ex.Message)
+            LBL_Exporting.Visible = False
+            Return
         End Try
 
-        ' The join phase runs after the export transaction has closed, on whatever ids were
-        ' collected, even if the export step showed an error.
+        ' The join phase runs after the export transaction has been committed, on the ids that were
+        ' collected. An export step that showed an error returned above.
         If CHK_Join.Checked = True Then
             Try
                 Dim RemoveOBJs As New ObjectIdCollection
-                For Each polID As ObjectId In AllPolName
+                ' Walks a copy of AllPolName, from which absorbed ids are removed as it goes.
+                For Each polID As ObjectId In AllPolName.Cast(Of ObjectId)().ToArray()
+                    If Not AllPolName.Contains(polID) Then Continue For
                     Dim oDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = C3DFunctions.AcadDoc.LockDocument()
                     Using acTrans1 As Transaction = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.TransactionManager.StartTransaction()
                         Dim objEd As Autodesk.AutoCAD.EditorInput.Editor = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor
@@ -301,7 +308,8 @@ Public Class UC_ExportMarkeringen
                     oDocLock.Dispose()
 
                     ' Erased ids are removed only after the index loop has finished, so the loop
-                    ' above does not shift while AllPolName is being read by index.
+                    ' above does not shift while AllPolName is being read by index, and they are
+                    ' not used as join bases later.
                     For Each objitem As ObjectId In RemoveOBJs
                         AllPolName.Remove(objitem)
                     Next

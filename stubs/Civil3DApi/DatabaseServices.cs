@@ -186,7 +186,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public override int GetHashCode() => Index;
     }
 
-    /// <summary>Enumerates by index, so that ids removed during a For Each don't break it.</summary>
     public class ObjectIdCollection : IEnumerable<ObjectId>
     {
         readonly List<ObjectId> ids = new List<ObjectId>();
@@ -210,11 +209,12 @@ namespace Autodesk.AutoCAD.DatabaseServices
             ids.Clear();
         }
 
-        public IEnumerator<ObjectId> GetEnumerator()
+        public bool Contains(ObjectId value)
         {
-            for (int i = 0; i < ids.Count; i++)
-                yield return ids[i];
+            return ids.Contains(value);
         }
+
+        public IEnumerator<ObjectId> GetEnumerator() => ids.GetEnumerator();
 
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -264,10 +264,14 @@ namespace Autodesk.AutoCAD.DatabaseServices
         }
     }
 
-    public abstract class DBObject
+    public abstract class DBObject : IDisposable
     {
         internal ObjectId ObjectId { get; set; }
         internal bool IsErased { get; private set; }
+
+        public void Dispose()
+        {
+        }
 
         public void UpgradeOpen()
         {

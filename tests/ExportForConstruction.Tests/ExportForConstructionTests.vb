@@ -123,6 +123,12 @@ Public Class ExportForConstructionTests
 
         Assert.Empty(Click("Button1"))
         Assert.Equal({"polyline 0 0,0,0 10,0,0", "polyline 0 10,0,0 20,0,1"}, Polylines())
+
+        Check("Crown")
+        Find(Of CheckBox)("CHK_ExistingLayer").Checked = True
+        Find(Of ComboBox)("CBO_ACADLayer").SelectedItem = "Markings"
+        Assert.Empty(Click("Button1"))
+        Assert.Equal("polyline Markings 0,5,0 10,5,0", Polylines().Last())
     End Sub
 
     <Fact>
@@ -140,14 +146,13 @@ Public Class ExportForConstructionTests
     End Sub
 
     <Fact>
-    Public Sub ExportWithExistingLayerCheckedAndNoneChosenShowsTheError()
+    Public Sub ExportWithExistingLayerCheckedAndNoneChosenUsesTheStylesLayer()
         Find(Of ComboBox)("CBO_Corridors").SelectedItem = "All Corridors"
         Check("Crown")
         Find(Of CheckBox)("CHK_ExistingLayer").Checked = True
-        Dim Before As String() = Polylines()
 
-        Assert.StartsWith("Object reference not set to an instance of an object", Assert.Single(Click("Button1")))
-        Assert.Equal(Before, Polylines())
+        Assert.Empty(Click("Button1"))
+        Assert.Equal({"polyline Crowns 0,5,0 10,5,0", "polyline Crowns 10,5,0 20,5,1"}, Polylines())
     End Sub
 
     <Fact>
