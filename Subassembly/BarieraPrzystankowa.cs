@@ -22,7 +22,7 @@ namespace Subassembly
             string _TemplateProxyDllPath = System.IO.Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath);
             _TemplateProxyDllPath = System.IO.Path.Combine(_TemplateProxyDllPath, "ProxyDllTemplate.tpl");
             bool _ProxyDllNeedReload = false;
-            if ((! System.IO.File.Exists(_ProxyDllPath)))
+            if (! System.IO.File.Exists(_ProxyDllPath))
             {
                 _ProxyDllNeedReload = true;
             }
@@ -55,10 +55,7 @@ namespace Subassembly
                 _sourcesCodes = _sourcesCodes.Replace("%XamlFileName_Proxy%", "94741f2ec5034a01ba4a00971e18e058");
                 _sourcesCodes = _sourcesCodes.Replace("%Version_Proxy%", "13.5.131.0");
 
-                string _Reference1 = "System.Windows.Forms.dll";
-                string _Reference2 = "Microsoft.CSharp.dll";
-                string _Reference3 = "System.dll";
-                string[] _Assemblies = new string[] {_Reference1, _Reference2, _Reference3};
+                string[] _Assemblies = new string[] {"System.Windows.Forms.dll", "Microsoft.CSharp.dll", "System.dll"};
                 // The old DLL is removed before compiling; if compilation then throws, no proxy
                 // DLL is left and the next type load tries again.
                 if (System.IO.File.Exists(_ProxyDllPath))
@@ -97,8 +94,8 @@ namespace Subassembly
 
         private static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)
         {
-            // The third argument requests in-memory output as well, but the DLL is still written
-            // to the given path and later loaded from there.
+            // The third argument asks for debug information; the DLL is written to the given path
+            // and later loaded from there.
             System.CodeDom.Compiler.CompilerParameters codeParameter = new System.CodeDom.Compiler.CompilerParameters(assembliesReferenced, outputDLLPath, true);
             
 			codeParameter.GenerateExecutable = false;
@@ -123,22 +120,22 @@ namespace Subassembly
         /// </summary>
         public void Draw()
         {
-            BarieraPrzystankowa._DrawMethod.Invoke(BarieraPrzystankowa._subassemblyProxy, null);
+            _DrawMethod.Invoke(_subassemblyProxy, null);
         }
 
         public void GetLogicalNames()
         {
-            BarieraPrzystankowa._GetLogicalNamesMethod.Invoke(BarieraPrzystankowa._subassemblyProxy, null);
+            _GetLogicalNamesMethod.Invoke(_subassemblyProxy, null);
         }
 
         public void GetOutputParameters()
         {
-            BarieraPrzystankowa._GetOutputParametersMethod.Invoke(BarieraPrzystankowa._subassemblyProxy, null);
+            _GetOutputParametersMethod.Invoke(_subassemblyProxy, null);
         }
 
         public void GetInputParameters()
         {
-            BarieraPrzystankowa._GetInputParametersMethod.Invoke(BarieraPrzystankowa._subassemblyProxy, null);
+            _GetInputParametersMethod.Invoke(_subassemblyProxy, null);
         }
 
     }

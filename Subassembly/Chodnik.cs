@@ -1,6 +1,5 @@
 using System;
 using System.Windows.Forms;
-using System.Linq;
 using System.IO;
 using System.CodeDom.Compiler;
 using Microsoft.CSharp;
@@ -67,9 +66,9 @@ namespace Subassembly
                 inputCodes = inputCodes.Replace("%Version_Proxy%", "13.2.707.0");
 
                 //Assemblies referenced
-                string assemblyFile_WindowsForms = Path.Combine("System.Windows.Forms.dll");
-                string assemblyFile_Csharp = Path.Combine("Microsoft.CSharp.dll");
-                string assemblyFile_System = Path.Combine("System.dll");
+                string assemblyFile_WindowsForms = "System.Windows.Forms.dll";
+                string assemblyFile_Csharp = "Microsoft.CSharp.dll";
+                string assemblyFile_System = "System.dll";
                 string[] assembliesReferenced = new string[] { assemblyFile_WindowsForms, assemblyFile_Csharp, assemblyFile_System };
 
                 // Delete before compiling so a failed build cannot leave the old proxy behind to
@@ -111,16 +110,15 @@ namespace Subassembly
 
         private static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)
         {
-            // The third argument keeps the compiled assembly on disk at outputDLLPath rather than
-            // only in memory.
+            // The third argument asks for debug information alongside the dll at
+            // outputDLLPath.
             CompilerParameters parameters = new CompilerParameters(assembliesReferenced, outputDLLPath, true);
             parameters.GenerateExecutable = false;
 
             using (CSharpCodeProvider provider = new CSharpCodeProvider())
             {
                 CompilerResults compilerResult = provider.CompileAssemblyFromSource(parameters, sourceCodes);
-                bool bCompileSuccessful = compilerResult.Errors.HasErrors == false;
-                if (!bCompileSuccessful)
+                if (compilerResult.Errors.HasErrors)
                 {
                     string errors = string.Empty;
                     foreach (CompilerError error in compilerResult.Errors)

@@ -4,8 +4,6 @@ using System.Windows.Forms;
 using System.IO;
 using System.CodeDom.Compiler;
 using Microsoft.CSharp;
-using Assembly = System.Reflection.Assembly;
-using Type = System.Type;
 
 namespace Subassembly
 {
@@ -35,7 +33,7 @@ namespace Subassembly
 			string dllFile = System.IO.Path.Combine(assemblyPath, "cf73f5b161bc4c51803d87fb34d5860e_Proxy.dll");
 			
 			string applicationPath = System.IO.Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath);
-			string tempFile = System.IO.Path.Combine(applicationPath, "ProxyDllTemplate.tpl");
+			string templateFile = System.IO.Path.Combine(applicationPath, "ProxyDllTemplate.tpl");
 			
 			
 			bool needsRecompile = false;
@@ -45,13 +43,13 @@ namespace Subassembly
 			else
 			{
 				// recompile if the template is newer than the proxy dll
-				if (System.IO.File.Exists(tempFile))
+				if (System.IO.File.Exists(templateFile))
 				{
-					DateTime xmlDateTime = System.IO.File.GetLastWriteTime(dllFile);
-					DateTime templateDateTime = System.IO.File.GetLastWriteTime(tempFile);
+					DateTime dllDateTime = System.IO.File.GetLastWriteTime(dllFile);
+					DateTime templateDateTime = System.IO.File.GetLastWriteTime(templateFile);
 					// Rebuilds only when the template was written after the DLL; equal timestamps
 					// keep the existing DLL.
-					if (xmlDateTime < templateDateTime)
+					if (dllDateTime < templateDateTime)
 						needsRecompile = true;
 				}
 				else
@@ -66,7 +64,7 @@ namespace Subassembly
 			{
 				// Reached when the DLL is missing; if the template is also missing, this read
 				// throws and the type fails to initialize.
-				string proxyCode = System.IO.File.ReadAllText(tempFile);
+				string proxyCode = System.IO.File.ReadAllText(templateFile);
 				proxyCode = proxyCode.Replace("%SubassemblyClassName_Proxy%","Kraweznik12x25x100");
 				proxyCode = proxyCode.Replace("%XamlFileName_Proxy%","cf73f5b161bc4c51803d87fb34d5860e");
 				proxyCode = proxyCode.Replace("%Version_Proxy%","13.0.613.0");
@@ -121,7 +119,7 @@ namespace Subassembly
 			string[] assembliesReferenced,
 			string outputDLLPath)
 		{
-			// True keeps the compiled assembly in memory as well as writing it to outputDLLPath.
+			// True asks for debug information alongside the DLL written to outputDLLPath.
 			CompilerParameters cp = new CompilerParameters(
 								assembliesReferenced,
 								outputDLLPath,

@@ -18,12 +18,12 @@ namespace Subassembly
             string dirPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
             string dllFile = Path.Combine(dirPath, "9a590ec5b3224f07b88c725b3a20516e_Proxy.dll");
 
-            string kPath = Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath);
-            string templateFile = Path.Combine(kPath, "ProxyDllTemplate.tpl");
+            string exeDir = Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath);
+            string templateFile = Path.Combine(exeDir, "ProxyDllTemplate.tpl");
             bool needUpdate = false;
             // A missing dll always needs building, even though ReadAllText below will throw if the
             // template is also missing.
-            if (false == File.Exists(dllFile))
+            if (!File.Exists(dllFile))
                 needUpdate = true;
             else if (File.Exists(templateFile))
             {
@@ -91,22 +91,22 @@ namespace Subassembly
 
         private static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)
         {
-            // The true argument keeps the compiled assembly in memory as well as writing it to
+            // The true argument asks for debug information alongside the dll written to
             // outputDLLPath.
             CompilerParameters compilerParams = new CompilerParameters(assembliesReferenced, outputDLLPath, true);
             compilerParams.GenerateExecutable = false;
 
             using (Microsoft.CSharp.CSharpCodeProvider csharpProvider = new Microsoft.CSharp.CSharpCodeProvider())
             {
-                CompilerResults comileResult = csharpProvider.CompileAssemblyFromSource(compilerParams, sourceCodes);
-                if (comileResult.Errors.HasErrors)
+                CompilerResults compileResult = csharpProvider.CompileAssemblyFromSource(compilerParams, sourceCodes);
+                if (compileResult.Errors.HasErrors)
                 {
                     // The exception is raised inside the static constructor, so callers see it as
                     // a TypeInitializationException.
                     string errors = string.Empty;
-                    foreach (CompilerError error in comileResult.Errors)
+                    foreach (CompilerError error in compileResult.Errors)
                         errors += Environment.NewLine + error.ToString();
-                    throw (new ApplicationException("Failed to compile assembly from source!" + errors));
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

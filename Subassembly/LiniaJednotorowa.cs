@@ -28,11 +28,11 @@ namespace Subassembly
             {
                 if (System.IO.File.Exists(proxyDllTemplateFile))
                 {
-                    System.DateTime timeUsed = System.IO.File.GetLastWriteTime(proxyDllFile);
+                    System.DateTime timeProxyDll = System.IO.File.GetLastWriteTime(proxyDllFile);
                     System.DateTime timeTemplate = System.IO.File.GetLastWriteTime(proxyDllTemplateFile);
                     // Rebuild only when the template was written after the library, so editing the
                     // template forces a recompile on next load.
-                    if (timeUsed < timeTemplate)
+                    if (timeProxyDll < timeTemplate)
                         needToCompileCodeForProxy = true;
                 }
                 else
@@ -51,10 +51,7 @@ namespace Subassembly
                 codes = codes.Replace("%XamlFileName_Proxy%", "8b694f15662545a295664793374d8c47");
                 codes = codes.Replace("%Version_Proxy%", "13.3.854.0");
 
-                string assembly1 = "System.Windows.Forms.dll";
-                string assembly2 = "Microsoft.CSharp.dll";
-                string assembly3 = "System.dll";
-                string[] references = new string[]{assembly1,assembly2,assembly3};
+                string[] references = new string[]{"System.Windows.Forms.dll", "Microsoft.CSharp.dll", "System.dll"};
 
                 // The old library is removed first so a failed compile cannot leave a stale
                 // library to be loaded.

@@ -125,8 +125,7 @@ namespace Subassembly
             }
             finally
             {
-                if( provider != null )
-                    ((IDisposable)provider).Dispose();
+                provider.Dispose();
             }
         }
         

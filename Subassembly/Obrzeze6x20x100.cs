@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Reflection;
-using System.CodeDom;
 using System.CodeDom.Compiler;
 using System.Windows.Forms;
 using Microsoft.CSharp;
@@ -42,7 +41,7 @@ namespace Subassembly
             bool tobuild = false;
             // A missing cached DLL forces a build, which then reads the template and throws if the
             // template is absent too.
-            if (File.Exists(outputDLLFile) == false)
+            if (!File.Exists(outputDLLFile))
             {
                 tobuild = true;
             }
@@ -50,11 +49,11 @@ namespace Subassembly
             {
                 if (File.Exists(proxyTemplateFile))
                 {
-                    DateTime p0 = File.GetLastWriteTime(outputDLLFile);
-                    DateTime p1 = File.GetLastWriteTime(proxyTemplateFile);
+                    DateTime dllTime = File.GetLastWriteTime(outputDLLFile);
+                    DateTime templateTime = File.GetLastWriteTime(proxyTemplateFile);
                     // Rebuild only when the template was written after the cached DLL; equal
                     // timestamps keep the existing DLL.
-                    if (p0 < p1)
+                    if (dllTime < templateTime)
                     {
                         tobuild = true;
                     }
@@ -73,10 +72,7 @@ namespace Subassembly
 
                 // referenced_assemblies:
                 // A classes tree is constructed converted from Xaml file, Xaml file in turn references some dlls. %referenced_assemblies%
-                string p2 = "System.Windows.Forms.dll";
-                string p3 = "Microsoft.CSharp.dll";
-                string p4 = "System.dll";
-                string[] referenced_assemblies = { p2, p3, p4};
+                string[] referenced_assemblies = { "System.Windows.Forms.dll", "Microsoft.CSharp.dll", "System.dll"};
 
                 // Existing cached file can't be overwritten now, it must be deleted first. 
                 if (File.Exists(outputDLLFile))
@@ -131,12 +127,12 @@ namespace Subassembly
             {
                 CompilerResults compilerResults = csc.CompileAssemblyFromSource(compilerParameters, sourceCodes);
 
-                if (compilerResults.Errors.HasErrors == true)
+                if (compilerResults.Errors.HasErrors)
                 {
                     string errors = string.Empty;
                     foreach (CompilerError error in compilerResults.Errors)
                         errors += Environment.NewLine + error.ToString();
-                    throw (new ApplicationException("Failed to compile assembly from source!" + errors));
+                    throw new ApplicationException("Failed to compile assembly from source!" + errors);
                 }
             }
         }

@@ -26,23 +26,23 @@ namespace Subassembly
 
             // The library sits beside this assembly, while the template is looked up beside the
             // host executable, so the two folders can differ.
-            string xmlFullPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
-            string DllPath = Path.Combine(xmlFullPath, "f6cb6bd04ad7448e81d8203971b9aa6e_Proxy.dll");
-            string currentFolder = Path.GetDirectoryName(Application.ExecutablePath);
-            string TempFile = Path.Combine(currentFolder, "ProxyDllTemplate.tpl");
+            string assemblyDirectory = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
+            string DllPath = Path.Combine(assemblyDirectory, "f6cb6bd04ad7448e81d8203971b9aa6e_Proxy.dll");
+            string exeFolder = Path.GetDirectoryName(Application.ExecutablePath);
+            string TemplateFile = Path.Combine(exeFolder, "ProxyDllTemplate.tpl");
             bool useTemplate = false;
 
             if (!File.Exists(DllPath))
                 useTemplate = true;
             else
             { 
-                if (File.Exists(TempFile))
+                if (File.Exists(TemplateFile))
                 {
-                    DateTime writeDate = File.GetLastWriteTime(DllPath);
-                    DateTime writeDate2 = File.GetLastWriteTime(TempFile);
+                    DateTime dllWriteDate = File.GetLastWriteTime(DllPath);
+                    DateTime templateWriteDate = File.GetLastWriteTime(TemplateFile);
                     // Rebuilds only when the template is strictly newer than the library; equal
                     // timestamps keep the existing library.
-                    if (writeDate < writeDate2)
+                    if (dllWriteDate < templateWriteDate)
                         useTemplate = true;
                 }
                 else
@@ -54,24 +54,20 @@ namespace Subassembly
 
             if (useTemplate)
             {
-                string tempString = File.ReadAllText(TempFile);
+                string templateString = File.ReadAllText(TemplateFile);
                 // The placeholders are replaced in the template text before compiling, so the
                 // generated class name matches the type looked up below.
-                string s = tempString.Replace("%SubassemblyClassName_Proxy%", "Obrzeze8x30x100");
-                s = s.Replace("%XamlFileName_Proxy%", "f6cb6bd04ad7448e81d8203971b9aa6e");
-                s = s.Replace("%Version_Proxy%", "13.0.613.0");
+                string source = templateString.Replace("%SubassemblyClassName_Proxy%", "Obrzeze8x30x100");
+                source = source.Replace("%XamlFileName_Proxy%", "f6cb6bd04ad7448e81d8203971b9aa6e");
+                source = source.Replace("%Version_Proxy%", "13.0.613.0");
 
-                string s1 = "System.Windows.Forms.dll";
-                string s2 = "Microsoft.CSharp.dll";
-                string s3 = "System.dll";
-
-                string[] assemblies = { s1, s2, s3 };
+                string[] assemblies = { "System.Windows.Forms.dll", "Microsoft.CSharp.dll", "System.dll" };
 
                 // The old library is removed before compiling so the compiler writes a fresh file
                 // at the same path.
                 if (File.Exists(DllPath))
                     File.Delete(DllPath);
-                CompileCodes(s, assemblies, DllPath);
+                CompileCodes(source, assemblies, DllPath);
             }
 
             InitializeMethods(DllPath); 
@@ -86,12 +82,12 @@ namespace Subassembly
                 Assembly lib = Assembly.LoadFrom(dllFile);
                 // Passing true makes a missing type throw, which is caught below, rather than
                 // return null.
-                Type TClass = lib.GetType("Autodesk.SubassemblyComposer.CivilRuntime.Obrzeze8x30x100",true);
-                _DrawMethod = TClass.GetMethod("Draw");
-                _GetLogicalNamesMethod = TClass.GetMethod("GetLogicalNames");
-                _GetInputParametersMethod = TClass.GetMethod("GetInputParameters");
-                _GetOutputParametersMethod = TClass.GetMethod("GetOutputParameters"); 
-                _subassemblyProxy = Activator.CreateInstance(TClass);
+                Type proxyType = lib.GetType("Autodesk.SubassemblyComposer.CivilRuntime.Obrzeze8x30x100",true);
+                _DrawMethod = proxyType.GetMethod("Draw");
+                _GetLogicalNamesMethod = proxyType.GetMethod("GetLogicalNames");
+                _GetInputParametersMethod = proxyType.GetMethod("GetInputParameters");
+                _GetOutputParametersMethod = proxyType.GetMethod("GetOutputParameters"); 
+                _subassemblyProxy = Activator.CreateInstance(proxyType);
             }
             catch (Exception ex) 
             { 

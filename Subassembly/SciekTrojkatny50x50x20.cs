@@ -29,8 +29,8 @@ namespace Subassembly
             string dllFile = Path.Combine(dir, "f58f521f6c054a9caaff4daaa3020e4c" + "_Proxy.dll");
             // The template is looked up beside the host executable, while the library lives beside
             // this assembly.
-            string dotNETFrameVersionDir = Path.GetDirectoryName(Application.ExecutablePath);
-            string proxyTemplateFile = Path.Combine(dotNETFrameVersionDir, "ProxyDllTemplate.tpl");
+            string exeDir = Path.GetDirectoryName(Application.ExecutablePath);
+            string proxyTemplateFile = Path.Combine(exeDir, "ProxyDllTemplate.tpl");
 
             bool initFromSourceCodesNeeded = false;
 
@@ -107,13 +107,10 @@ namespace Subassembly
             // The third argument requests debug information for the generated library.
             CompilerParameters options = new CompilerParameters(assembliesReferenced, outputDLLPath, true);
             options.GenerateExecutable = false;
-            using (CSharpCodeProvider provider = new
-            CSharpCodeProvider())
+            using (CSharpCodeProvider provider = new CSharpCodeProvider())
             {
-                CompilerResults results =
-                    provider.CompileAssemblyFromSource(options,
-                    sourceCodes);
-                if (results.Errors.HasErrors == true)
+                CompilerResults results = provider.CompileAssemblyFromSource(options, sourceCodes);
+                if (results.Errors.HasErrors)
                 {
                     // Compiler errors stop the static constructor, so the class cannot be used in
                     // this process.

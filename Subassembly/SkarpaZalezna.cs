@@ -44,23 +44,17 @@ namespace Subassembly
             {
                 // A missing library is always recompiled, so the template must exist here or
                 // ReadAllText throws inside the static constructor and the type becomes unusable.
-                string codeTplContnet = File.ReadAllText(codeTpl);
-                string classCodes = codeTplContnet.Replace("%SubassemblyClassName_Proxy%", "SkarpaZalezna");
+                string codeTplContent = File.ReadAllText(codeTpl);
+                string classCodes = codeTplContent.Replace("%SubassemblyClassName_Proxy%", "SkarpaZalezna");
                 classCodes = classCodes.Replace("%XamlFileName_Proxy%", "f9ad20bfcd0141ab8e9bb6f77e1cae1d");
                 classCodes = classCodes.Replace("%Version_Proxy%", "13.4.1358.0");
-                string AssemblyName1;
-                AssemblyName1 = "System.Windows.Forms.dll";
-                string AssemblyName2;
-                AssemblyName2 = "Microsoft.CSharp.dll";
-                string AssemblyName3;
-                AssemblyName3 = "System.dll";
-                string[] assembiesReferenced = {AssemblyName1,AssemblyName2,AssemblyName3};
+                string[] assembliesReferenced = {"System.Windows.Forms.dll", "Microsoft.CSharp.dll", "System.dll"};
 
                 // Removing the stale library first means a failed compile leaves no library
                 // behind, and the next start tries compiling again.
                 if (File.Exists(dllFile))
                     File.Delete(dllFile);
-                CompileCodes(classCodes, assembiesReferenced, dllFile);
+                CompileCodes(classCodes, assembliesReferenced, dllFile);
             }
 
             InitializeMethods(dllFile);
@@ -72,17 +66,17 @@ namespace Subassembly
             // by the forwarding methods on Invoke.
             try
             {
-                Assembly pdd = System.Reflection.Assembly.LoadFrom(dllFile);
+                Assembly proxyAssembly = System.Reflection.Assembly.LoadFrom(dllFile);
                 // Passing true makes GetType throw when the class name from the template is
                 // absent, instead of returning null.
-                Type myDynamicDoubleType = pdd.GetType("Autodesk.SubassemblyComposer.CivilRuntime.SkarpaZalezna", true);
+                Type proxyType = proxyAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.SkarpaZalezna", true);
 
-                _DrawMethod = myDynamicDoubleType.GetMethod("Draw");
-                _GetLogicalNamesMethod = myDynamicDoubleType.GetMethod("GetLogicalNames");
-                _GetInputParametersMethod = myDynamicDoubleType.GetMethod("GetInputParameters");
-                _GetOutputParametersMethod = myDynamicDoubleType.GetMethod("GetOutputParameters");
+                _DrawMethod = proxyType.GetMethod("Draw");
+                _GetLogicalNamesMethod = proxyType.GetMethod("GetLogicalNames");
+                _GetInputParametersMethod = proxyType.GetMethod("GetInputParameters");
+                _GetOutputParametersMethod = proxyType.GetMethod("GetOutputParameters");
 
-                _subassemblyProxy = Activator.CreateInstance(myDynamicDoubleType);
+                _subassemblyProxy = Activator.CreateInstance(proxyType);
             }
             catch (Exception ex)
             {

@@ -30,8 +30,8 @@ namespace Subassembly
             // Check if the dll is up-to-date
             string assemblyDir = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
             string dllPath = Path.Combine(assemblyDir, "b77aa012e9574e9e96e3fcf33bea9fff_Proxy.dll");
-            string sourceTemplatePath = Path.GetDirectoryName(Application.ExecutablePath);
-            string codeTemplatePath = Path.Combine(sourceTemplatePath, "ProxyDllTemplate.tpl");
+            string exeDir = Path.GetDirectoryName(Application.ExecutablePath);
+            string codeTemplatePath = Path.Combine(exeDir, "ProxyDllTemplate.tpl");
             bool bCompile = false;
 
             if (!File.Exists(dllPath))
@@ -60,10 +60,7 @@ namespace Subassembly
                 sourceCode = sourceCode.Replace("%SubassemblyClassName_Proxy%", "Wykop_Sciany_Oporowe");
                 sourceCode = sourceCode.Replace("%XamlFileName_Proxy%", "b77aa012e9574e9e96e3fcf33bea9fff");
                 sourceCode = sourceCode.Replace("%Version_Proxy%", "13.4.1385.0");
-                string assembly1 = "System.Windows.Forms.dll";
-                string assembly2 = "Microsoft.CSharp.dll";
-                string assembly3 = "System.dll";
-                string[] assembliesReferenced = { assembly1, assembly2, assembly3 };
+                string[] assembliesReferenced = { "System.Windows.Forms.dll", "Microsoft.CSharp.dll", "System.dll" };
 
                 // The old library is deleted before compiling, so a failed compile leaves no
                 // library at all and the next start tries to compile again.
@@ -80,16 +77,16 @@ namespace Subassembly
             // forwarders.
             try
             {
-                Assembly tempAssembly = Assembly.LoadFrom(dllFile);
+                Assembly proxyAssembly = Assembly.LoadFrom(dllFile);
                 // Passing true makes GetType throw when the type is missing, instead of returning
                 // null and failing on GetMethod.
-                Type delegateType = tempAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.Wykop_Sciany_Oporowe", true);
-                _DrawMethod = delegateType.GetMethod("Draw");
-                _GetLogicalNamesMethod = delegateType.GetMethod("GetLogicalNames");
-                _GetInputParametersMethod = delegateType.GetMethod("GetInputParameters");
-                _GetOutputParametersMethod = delegateType.GetMethod("GetOutputParameters");
+                Type proxyType = proxyAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.Wykop_Sciany_Oporowe", true);
+                _DrawMethod = proxyType.GetMethod("Draw");
+                _GetLogicalNamesMethod = proxyType.GetMethod("GetLogicalNames");
+                _GetInputParametersMethod = proxyType.GetMethod("GetInputParameters");
+                _GetOutputParametersMethod = proxyType.GetMethod("GetOutputParameters");
                 // One instance is shared by every wrapper object, because the fields are static.
-                _subassemblyProxy = Activator.CreateInstance(delegateType);
+                _subassemblyProxy = Activator.CreateInstance(proxyType);
             }
             catch (Exception ex)
             {

@@ -63,11 +63,7 @@ namespace Subassembly
                 string contentTemp = content.Replace(@"%SubassemblyClassName_Proxy%", @"barieraSP10h");
                 contentTemp = contentTemp.Replace(@"%XamlFileName_Proxy%", @"67ba72073b824751a5ca5c1d33d61b74");
                 contentTemp = contentTemp.Replace(@"%Version_Proxy%", @"13.2.707.0");
-                string dllFileName1 = "System.Windows.Forms.dll";
-                string dllFileName2 = "Microsoft.CSharp.dll";
-                string dllFileName3 = "System.dll";
-                
-                string[] assembliesReferenced = new string[] { dllFileName1, dllFileName2, dllFileName3 };
+                string[] assembliesReferenced = new string[] { "System.Windows.Forms.dll", "Microsoft.CSharp.dll", "System.dll" };
 
                 // The old library is deleted before compiling, so a failed compile leaves no
                 // library at all and the next start compiles again.
@@ -101,7 +97,7 @@ namespace Subassembly
 
         private static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)
         {
-            // The true argument keeps compiler temporary files instead of deleting them.
+            // The true argument asks for debug information alongside the library.
             CompilerParameters paras = new CompilerParameters(assembliesReferenced, outputDLLPath, true);
             paras.GenerateExecutable = false;
             using (CSharpCodeProvider codeProvider = new CSharpCodeProvider())

@@ -15,8 +15,8 @@ namespace Subassembly {
             _GetLogicalNamesMethod = null;
             _GetInputParametersMethod = null;
             _GetOutputParametersMethod = null;
-            System.String scriptFilePath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location);
-            System.String proxyDllPath = System.IO.Path.Combine(scriptFilePath, "0548983e25bb4f6bba3b72c75d31be58_Proxy.dll");
+            System.String assemblyDirectory = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location);
+            System.String proxyDllPath = System.IO.Path.Combine(assemblyDirectory, "0548983e25bb4f6bba3b72c75d31be58_Proxy.dll");
             System.String exeFilePath = System.IO.Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath);
             System.String tplPath = System.IO.Path.Combine(exeFilePath, "ProxyDllTemplate.tpl");
             Boolean recompile = false;
