@@ -31,7 +31,7 @@ Partial Class UC_ExportMarkeringen
         Me.CHK_ExistingLayer = New System.Windows.Forms.CheckBox()
         Me.CBO_ACADLayer = New System.Windows.Forms.ComboBox()
         Me.Label6 = New System.Windows.Forms.Label()
-        Me.Button1 = New System.Windows.Forms.Button()
+        Me.BTN_Export = New System.Windows.Forms.Button()
         Me.CHK_Join = New System.Windows.Forms.CheckBox()
         Me.LST_Codes = New System.Windows.Forms.ListView()
         Me.CHK_NewDrawing = New System.Windows.Forms.CheckBox()
@@ -113,14 +113,14 @@ Partial Class UC_ExportMarkeringen
         Me.Label6.TabIndex = 16
         Me.Label6.Text = "to 3D polylines on a given layer"
         '
-        'Button1
+        'BTN_Export
         '
-        Me.Button1.Location = New System.Drawing.Point(24, 541)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(274, 23)
-        Me.Button1.TabIndex = 17
-        Me.Button1.Text = "Export Feature Lines"
-        Me.Button1.UseVisualStyleBackColor = True
+        Me.BTN_Export.Location = New System.Drawing.Point(24, 541)
+        Me.BTN_Export.Name = "BTN_Export"
+        Me.BTN_Export.Size = New System.Drawing.Size(274, 23)
+        Me.BTN_Export.TabIndex = 17
+        Me.BTN_Export.Text = "Export Feature Lines"
+        Me.BTN_Export.UseVisualStyleBackColor = True
         '
         'CHK_Join
         '
@@ -188,7 +188,7 @@ Partial Class UC_ExportMarkeringen
         Me.Controls.Add(Me.CHK_NewDrawing)
         Me.Controls.Add(Me.LST_Codes)
         Me.Controls.Add(Me.CHK_Join)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.BTN_Export)
         Me.Controls.Add(Me.Label6)
         Me.Controls.Add(Me.CBO_ACADLayer)
         Me.Controls.Add(Me.CHK_ExistingLayer)
@@ -212,7 +212,7 @@ Partial Class UC_ExportMarkeringen
     Friend WithEvents CHK_ExistingLayer As System.Windows.Forms.CheckBox
     Friend WithEvents CBO_ACADLayer As System.Windows.Forms.ComboBox
     Friend WithEvents Label6 As System.Windows.Forms.Label
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents BTN_Export As System.Windows.Forms.Button
     Friend WithEvents CHK_Join As System.Windows.Forms.CheckBox
     Friend WithEvents LST_Codes As System.Windows.Forms.ListView
     Friend WithEvents CHK_NewDrawing As System.Windows.Forms.CheckBox

@@ -15,7 +15,7 @@ Public Class UC_ExportMarkeringen
     ''' Resets the lists and fills the corridor combo. The layer controls follow the current state
     ''' of CHK_ExistingLayer.
     ''' </summary>
-    Private Sub UC_FeaturLineReport_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub UC_ExportMarkeringen_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Try
             If CHK_ExistingLayer.Checked = False Then
@@ -44,7 +44,6 @@ Public Class UC_ExportMarkeringen
                 ' Nothing is written here, so leaving the transaction uncommitted discards
                 ' nothing.
                 Using acTrans2 As Transaction = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.TransactionManager.StartTransaction()
-                    Dim Corridors As CorridorCollection = C3DFunctions.CivilDoc.CorridorCollection
                     Dim Corridor As Corridor
                     For Each corrId As ObjectId In C3DFunctions.CivilDoc.CorridorCollection
                         Corridor = acTrans2.GetObject(corrId, OpenMode.ForRead)
@@ -107,7 +106,6 @@ Public Class UC_ExportMarkeringen
                 Dim oDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = C3DFunctions.AcadDoc.LockDocument()
                 Using acTrans As Transaction = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.TransactionManager.StartTransaction()
 
-                    Dim Corridors As CorridorCollection = C3DFunctions.CivilDoc.CorridorCollection
                     If CBO_Corridors.SelectedItem <> "All Corridors" Then
                         Dim Corridor As Corridor
                         For Each corrId As ObjectId In C3DFunctions.CivilDoc.CorridorCollection
@@ -163,7 +161,7 @@ Public Class UC_ExportMarkeringen
     ''' Exports every checked code as 3D polylines in one transaction, committed once after all
     ''' corridors are walked, then optionally joins them.
     ''' </summary>
-    Private Sub Button1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub BTN_Export_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BTN_Export.Click
 
         Dim AllPolName As New ObjectIdCollection
         LBL_Exporting.Visible = True
@@ -173,14 +171,12 @@ Public Class UC_ExportMarkeringen
             Using oDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = C3DFunctions.AcadDoc.LockDocument(),
                   tr As Transaction = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.TransactionManager.StartTransaction()
                 Dim Acaddb As Database = C3DFunctions.AcadDoc.Database
-                Dim lyrTbl As BlockTable
-                lyrTbl = tr.GetObject(Acaddb.BlockTableId, OpenMode.ForRead)
-                Dim ModelSpaceRecord As BlockTableRecord = tr.GetObject(lyrTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-                Dim Corridors As CorridorCollection = C3DFunctions.CivilDoc.CorridorCollection
+                Dim blkTbl As BlockTable
+                blkTbl = tr.GetObject(Acaddb.BlockTableId, OpenMode.ForRead)
+                Dim ModelSpaceRecord As BlockTableRecord = tr.GetObject(blkTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
                 Dim Corridor As Corridor
                 For Each corrId As ObjectId In C3DFunctions.CivilDoc.CorridorCollection
                     Dim PolyName As ObjectId
-                    Dim k As Integer = 0
                     Corridor = tr.GetObject(corrId, OpenMode.ForRead)
                     ' In the single-corridor branch a chosen existing layer is applied; otherwise the
                     ' polylines keep the layer they were exported on.
@@ -197,9 +193,6 @@ Public Class UC_ExportMarkeringen
                                             If pointCollection.FeatureLineCodeInfo.CodeName = FeatureLineCodeName Then
                                                 For Each fLine As CorridorFeatureLine In pointCollection
                                                     For Each PolyName In fLine.ExportAsPolyline3dCollection
-                                                        FL3Dpline = New Polyline3d
-                                                        FL3Dpline.SetDatabaseDefaults()
-                                                        FL3Dpline.Dispose()
                                                         FL3Dpline = PolyName.GetObject(OpenMode.ForWrite)
                                                         If CHK_ExistingLayer.Checked = True AndAlso CStr(CBO_ACADLayer.SelectedItem) <> "" Then
                                                             FL3Dpline.Layer = CBO_ACADLayer.SelectedItem.ToString
@@ -222,12 +215,8 @@ Public Class UC_ExportMarkeringen
                                     For Each pointCollection As FeatureLineCollection In BFLmap
                                         If pointCollection.FeatureLineCodeInfo.CodeName = FeatureLineCodeName Then
                                             For Each fLine As CorridorFeatureLine In pointCollection
-                                                Dim newOBJ As ObjectIdCollection = fLine.ExportAsPolyline3dCollection
-                                                For Each PolyName In newOBJ
+                                                For Each PolyName In fLine.ExportAsPolyline3dCollection
                                                     AllPolName.Add(PolyName)
-                                                    FL3Dpline = New Polyline3d
-                                                    FL3Dpline.SetDatabaseDefaults()
-                                                    FL3Dpline.Dispose()
                                                     FL3Dpline = PolyName.GetObject(OpenMode.ForWrite)
                                                     ' An empty layer name falls back to the plan display
                                                     ' layer of the feature line's style. Listed names
@@ -275,8 +264,7 @@ Public Class UC_ExportMarkeringen
                     If Not AllPolName.Contains(polID) Then Continue For
                     Dim oDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = C3DFunctions.AcadDoc.LockDocument()
                     Using acTrans1 As Transaction = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.TransactionManager.StartTransaction()
-                        Dim objEd As Autodesk.AutoCAD.EditorInput.Editor = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor
-                        Dim entTo130 As Autodesk.AutoCAD.DatabaseServices.Entity = acTrans1.GetObject(polID, OpenMode.ForRead)
+                        Dim entBase As Autodesk.AutoCAD.DatabaseServices.Entity = acTrans1.GetObject(polID, OpenMode.ForRead)
                         ' Tries to join every other collected polyline onto this one. Each attempt
                         ' gets its own nested transaction, so a JoinEntity that throws (for
                         ' example when the ends do not meet) is swallowed and that pair is left as
@@ -288,8 +276,8 @@ Public Class UC_ExportMarkeringen
                                 If entTojoin <> polID Then
                                     Using acTrans2 As Transaction = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.TransactionManager.StartTransaction()
                                         Dim entToAdd As Autodesk.AutoCAD.DatabaseServices.Entity = acTrans2.GetObject(entTojoin, OpenMode.ForRead)
-                                        Dim ent130 As Autodesk.AutoCAD.DatabaseServices.Entity = acTrans2.GetObject(polID, OpenMode.ForWrite)
-                                        ent130.JoinEntity(entToAdd)
+                                        Dim entJoinBase As Autodesk.AutoCAD.DatabaseServices.Entity = acTrans2.GetObject(polID, OpenMode.ForWrite)
+                                        entJoinBase.JoinEntity(entToAdd)
                                         ' The absorbed polyline is erased, and its id is queued so
                                         ' it is not used again as a join base.
                                         entToAdd.UpgradeOpen()
@@ -302,7 +290,7 @@ Public Class UC_ExportMarkeringen
 
                             End Try
                         Next i
-                        entTo130 = Nothing
+                        entBase = Nothing
                         acTrans1.Commit()
                     End Using
                     oDocLock.Dispose()

@@ -2,7 +2,6 @@
 // host, one active at a time, each holding an in-memory drawing.
 using System;
 using Autodesk.AutoCAD.DatabaseServices;
-using Autodesk.AutoCAD.EditorInput;
 
 namespace Autodesk.AutoCAD.ApplicationServices.Core
 {
@@ -35,7 +34,6 @@ namespace Autodesk.AutoCAD.ApplicationServices
 
         public Database Database { get; }
         public TransactionManager TransactionManager { get; }
-        public Editor Editor { get; } = new Editor();
 
         public DocumentLock LockDocument()
         {
@@ -48,13 +46,6 @@ namespace Autodesk.AutoCAD.ApplicationServices
         public void Dispose()
         {
         }
-    }
-}
-
-namespace Autodesk.AutoCAD.EditorInput
-{
-    public sealed class Editor
-    {
     }
 }
 

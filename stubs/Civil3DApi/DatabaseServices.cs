@@ -264,14 +264,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
         }
     }
 
-    public abstract class DBObject : IDisposable
+    public abstract class DBObject
     {
         internal ObjectId ObjectId { get; set; }
         internal bool IsErased { get; private set; }
-
-        public void Dispose()
-        {
-        }
 
         public void UpgradeOpen()
         {
@@ -287,21 +283,12 @@ namespace Autodesk.AutoCAD.DatabaseServices
     {
         public string Layer { get; set; } = "0";
 
-        public void SetDatabaseDefaults()
-        {
-            Layer = "0";
-        }
-
         public abstract void JoinEntity(Entity secondaryEntity);
     }
 
     public class Polyline3d : Entity
     {
         internal readonly List<Point3d> Points;
-
-        public Polyline3d() : this(new Point3d[0])
-        {
-        }
 
         internal Polyline3d(IEnumerable<Point3d> points)
         {

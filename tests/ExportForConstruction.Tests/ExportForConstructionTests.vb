@@ -121,13 +121,13 @@ Public Class ExportForConstructionTests
         Find(Of ComboBox)("CBO_Corridors").SelectedItem = "Road_A"
         Check("ETW")
 
-        Assert.Empty(Click("Button1"))
+        Assert.Empty(Click("BTN_Export"))
         Assert.Equal({"polyline 0 0,0,0 10,0,0", "polyline 0 10,0,0 20,0,1"}, Polylines())
 
         Check("Crown")
         Find(Of CheckBox)("CHK_ExistingLayer").Checked = True
         Find(Of ComboBox)("CBO_ACADLayer").SelectedItem = "Markings"
-        Assert.Empty(Click("Button1"))
+        Assert.Empty(Click("BTN_Export"))
         Assert.Equal("polyline Markings 0,5,0 10,5,0", Polylines().Last())
     End Sub
 
@@ -135,13 +135,13 @@ Public Class ExportForConstructionTests
     Public Sub ExportOfAllCorridorsPutsPolylinesOnTheStylesOrTheChosenLayer()
         Find(Of ComboBox)("CBO_Corridors").SelectedItem = "All Corridors"
         Check("Crown")
-        Assert.Empty(Click("Button1"))
+        Assert.Empty(Click("BTN_Export"))
         Assert.Equal({"polyline Crowns 0,5,0 10,5,0", "polyline Crowns 10,5,0 20,5,1"}, Polylines())
 
         Check("Ditch")
         Find(Of CheckBox)("CHK_ExistingLayer").Checked = True
         Find(Of ComboBox)("CBO_ACADLayer").SelectedItem = "Markings"
-        Assert.Empty(Click("Button1"))
+        Assert.Empty(Click("BTN_Export"))
         Assert.Equal("polyline Markings 0,-5,0 20,-5,0", Polylines().Last())
     End Sub
 
@@ -151,7 +151,7 @@ Public Class ExportForConstructionTests
         Check("Crown")
         Find(Of CheckBox)("CHK_ExistingLayer").Checked = True
 
-        Assert.Empty(Click("Button1"))
+        Assert.Empty(Click("BTN_Export"))
         Assert.Equal({"polyline Crowns 0,5,0 10,5,0", "polyline Crowns 10,5,0 20,5,1"}, Polylines())
     End Sub
 
@@ -161,7 +161,7 @@ Public Class ExportForConstructionTests
         Check("ETW", "Crown", "Ditch")
         Find(Of CheckBox)("CHK_Join").Checked = True
 
-        Assert.Equal({"Export For Construction completed succesfully!"}, Click("Button1"))
+        Assert.Equal({"Export For Construction completed succesfully!"}, Click("BTN_Export"))
         Assert.Equal({"polyline Edges 0,0,0 10,0,0 20,0,1", "polyline Crowns 0,5,0 10,5,0 20,5,1", "polyline Edges 0,-5,0 20,-5,0"}, Polylines())
     End Sub
 
@@ -175,7 +175,7 @@ Public Class ExportForConstructionTests
         Check("ETW", "Crown")
         Find(Of CheckBox)("CHK_Join").Checked = True
 
-        Assert.Equal({"Export For Construction completed succesfully!"}, Click("Button1"))
+        Assert.Equal({"Export For Construction completed succesfully!"}, Click("BTN_Export"))
         Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.Open(NewDrawing)
         Assert.Equal({"polyline 0 0,0,0 10,0,0 20,0,1", "polyline 0 0,5,0 10,5,0"}, Polylines())
     End Sub
@@ -186,7 +186,7 @@ Public Class ExportForConstructionTests
         Find(Of ComboBox)("CBO_Corridors").SelectedItem = "Road_A"
         Check("ETW")
 
-        Assert.Single(Click("Button1"))
+        Assert.Single(Click("BTN_Export"))
         Assert.Equal({Path.Combine(Folder, "drawing.txt")}, Directory.GetFiles(Folder))
     End Sub
 End Class
